@@ -25,7 +25,7 @@ Public Class HartmannSync
 
     Protected Overrides Property _transmissionPath As String = SystemOptionsManager.HartmannTransmissionPath
     Protected Overrides Property germanTargetName As String = "Hartmann"
-    Protected Overrides Property aclResource As ACLResource.TagResource = ACLResource.TagResource.hartmannsync
+    Protected Overrides Property aclResource As ACLResource.TagResource = ACLs.ACLResource.TagResource.hartmannsync
 
     Public Event SyncFinishedDisplayMessages(success As Boolean)
 
@@ -120,7 +120,7 @@ Public Class HartmannSync
                 Dim importDocName As String = shopDataSet.Tables("ReferencedOrder").Rows(0)("BuyerOrderNumber") 'Import-Bestellnummer
 
                 ' Prüfung, ob Import bereits in FTP Datenbank übertragen wurde anhand interner Beschreibung
-                Dim newMandateInternalName As String = ExternalHubDB.transferSyncTags(Me.SYNC_TARGET) & " " & importDocName
+                Dim newMandateInternalName As String = ExternalHubDB.transferSyncTags(_TRANSFER_TOKEN) & " " & importDocName
 
                 ' IMPORTANT: using SQL wildcards
                 If ObjectCreationManager.ExecuteCommandAndReturnIDs("SELECT MandateID FROM Mandate WHERE internalDescription = '" & newMandateInternalName.Replace("'", "''") & "' OR  internalDescription LIKE '%" & newMandateInternalName.Replace("'", "''").Replace("[", "[[").Replace("]", "]]") & "%'", Configs.ExternalHubConfig.RootNameSpace, IsolationLevel.ReadUncommitted).Count > 0 Then

@@ -1,0 +1,196 @@
+' Stand-in for the ERP framework (RBControl): the business objects the module reads and writes,
+' with the members its files use. Each is stored by BaseClassData in a table of its own.
+
+Public Class Customer
+    Inherits BaseClassData
+
+    Public Property customerID As Integer?
+    Public Property name1 As String
+    Public Property name2 As String
+    Public Property street As String
+    Public Property location As String
+    Public Property postcode As String
+
+    Public Overrides ReadOnly Property translatedFullDocumentName As String
+        Get
+            Return "Kunde " & customerID & " " & name1
+        End Get
+    End Property
+
+End Class
+
+Public Class Article
+    Inherits BaseClassData
+
+    Private _articleMed As ArticleMed
+
+    Public Property articleID As Integer?
+    Public Property articleNo As String
+    Public Property description As String
+    Public Property description2 As String
+    Public Property unit As String
+    Public Property orderArticleNo As String
+    Public Property isDeletedState As Boolean
+    Public Property successorArticleID As Integer?
+
+    Public ReadOnly Property successorArticle As Article
+        Get
+            If Not successorArticleID.HasValue Then Return Nothing
+            Return ObjectCreationManager.getObjectByID(successorArticleID.Value, GetType(Article), RootNameSpace)
+        End Get
+    End Property
+
+    Public ReadOnly Property articleMed As ArticleMed
+        Get
+            If IsNothing(_articleMed) Then
+                _articleMed = If(articleID.HasValue, ObjectCreationManager.getListByFilter("articleID = " & articleID.Value, GetType(ArticleMed), RootNameSpace).Cast(Of ArticleMed).FirstOrDefault(), Nothing)
+                If IsNothing(_articleMed) Then _articleMed = New ArticleMed()
+            End If
+            Return _articleMed
+        End Get
+    End Property
+
+    Public Overrides ReadOnly Property translatedFullDocumentName As String
+        Get
+            Return "Artikel " & articleNo & " " & description
+        End Get
+    End Property
+
+    Public Overrides Function Save() As Integer
+        MyBase.Save()
+        articleMed.articleID = articleID
+        articleMed.RootNameSpace = RootNameSpace
+        articleMed.Save()
+        Return articleID.Value
+    End Function
+
+End Class
+
+Public Class ArticleMed
+    Inherits BaseClassData
+
+    Public Property articleMedID As Integer?
+    Public Property articleID As Integer?
+    Public Property shippingUnit As Decimal?
+    Public Property medicalSupply As Boolean
+
+End Class
+
+Public Class Mandate
+    Inherits BaseClassData
+
+    Private _mandatePositions As List(Of MandatePosition)
+
+    Public Property mandateID As Integer?
+    Public Property internalDescription As String
+    Public Property headerText As String
+    Public Property customerID As Integer?
+    Public Property deliveryCustomerID As Integer?
+
+    Public ReadOnly Property mandatePositions As List(Of MandatePosition)
+        Get
+            If IsNothing(_mandatePositions) Then
+                _mandatePositions = If(mandateID.HasValue, ObjectCreationManager.getListByFilter("mandateID = " & mandateID.Value & " ORDER BY position", GetType(MandatePosition), RootNameSpace).Cast(Of MandatePosition).ToList(), New List(Of MandatePosition))
+                _mandatePositions.ForEach(Sub(p) p.mandate = Me)
+            End If
+            Return _mandatePositions
+        End Get
+    End Property
+
+    Public ReadOnly Property positions As List(Of MandatePosition)
+        Get
+            Return mandatePositions
+        End Get
+    End Property
+
+    Public Sub addPositionItem(position As MandatePosition)
+        position.mandate = Me
+        mandatePositions.Add(position)
+    End Sub
+
+    ''' <summary>
+    ''' Numbers the positions 1, 2, ... in their order.
+    ''' </summary>
+    Public Sub recountPositions(Optional markModified As Boolean = True)
+        For i As Integer = 0 To mandatePositions.Count - 1
+            mandatePositions(i).position = i + 1
+        Next
+        If markModified Then isModified = True
+    End Sub
+
+    Public Overrides Function Save() As Integer
+        MyBase.Save()
+        For Each position In mandatePositions
+            position.mandateID = mandateID
+            position.RootNameSpace = RootNameSpace
+            position.Save()
+        Next
+        Return mandateID.Value
+    End Function
+
+End Class
+
+Public Class MandatePosition
+    Inherits BaseClassData
+
+    Private _articleProp As Article
+    Private _mandatePositionMed As MandatePositionMed
+
+    Public Property mandatePositionID As Integer?
+    Public Property mandateID As Integer?
+    Public Property articleID As Integer?
+    Public Property amount As Decimal
+    Public Property dropShipment As Boolean
+    Public Property position As Integer?
+    Public Property mandate As Mandate
+
+    Public ReadOnly Property articleProp As Article
+        Get
+            If IsNothing(_articleProp) AndAlso articleID.HasValue Then _articleProp = ObjectCreationManager.getObjectByID(articleID.Value, GetType(Article), Configs.DranolorNGConfig.RootNameSpace)
+            Return _articleProp
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Sets the article of the position. A deleted article is replaced by its successor; one
+    ''' without a successor is not set.
+    ''' </summary>
+    Public Property article(Optional askUser As Boolean = True) As Article
+        Get
+            Return articleProp
+        End Get
+        Set(value As Article)
+            If Not IsNothing(value) AndAlso value.isDeletedState Then value = value.successorArticle
+            _articleProp = value
+            articleID = If(IsNothing(value), Nothing, value.articleID)
+        End Set
+    End Property
+
+    Public ReadOnly Property mandatePositionMed As MandatePositionMed
+        Get
+            If IsNothing(_mandatePositionMed) Then
+                _mandatePositionMed = If(mandatePositionID.HasValue, ObjectCreationManager.getListByFilter("mandatePositionID = " & mandatePositionID.Value, GetType(MandatePositionMed), RootNameSpace).Cast(Of MandatePositionMed).FirstOrDefault(), Nothing)
+                If IsNothing(_mandatePositionMed) Then _mandatePositionMed = New MandatePositionMed()
+            End If
+            Return _mandatePositionMed
+        End Get
+    End Property
+
+    Public Overrides Function Save() As Integer
+        MyBase.Save()
+        mandatePositionMed.mandatePositionID = mandatePositionID
+        mandatePositionMed.RootNameSpace = RootNameSpace
+        mandatePositionMed.Save()
+        Return mandatePositionID.Value
+    End Function
+
+End Class
+
+Public Class MandatePositionMed
+    Inherits BaseClassData
+
+    Public Property mandatePositionMedID As Integer?
+    Public Property mandatePositionID As Integer?
+    Public Property medicalSupply As Boolean
+
+End Class

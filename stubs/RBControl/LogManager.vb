@@ -1,0 +1,82 @@
+' Stand-in for the ERP framework (RBControl): the log. Messages of a sync target are collected
+' for the user (getTargetSyncCollectedMessages) and written to <DataFolder>/log/<target>.log by
+' flushSyncLogToFolder; other messages go to <DataFolder>/log/general.log at once.
+Imports System.IO
+Imports System.Text
+Imports RBControl.DBs
+
+Public Class LogManager
+
+    Public Enum SyncTarget
+        edifact
+        Hartmann
+    End Enum
+
+    Private Shared ReadOnly collected As New Dictionary(Of SyncTarget, StringBuilder)
+    Private Shared ReadOnly unflushed As New Dictionary(Of SyncTarget, StringBuilder)
+
+    Public Shared ReadOnly Property LogFolder As String
+        Get
+            Return Path.Combine(DataBaseManager.DataFolder, "log")
+        End Get
+    End Property
+
+    Private Shared Function buffer(buffers As Dictionary(Of SyncTarget, StringBuilder), target As SyncTarget) As StringBuilder
+        If Not buffers.ContainsKey(target) Then buffers(target) = New StringBuilder()
+        Return buffers(target)
+    End Function
+
+    ''' <summary>
+    ''' Keeps the message for the target. The flags tell the ERP's screen how to show it.
+    ''' </summary>
+    Public Shared Sub logToTargetSync(target As SyncTarget, message As String, Optional writeToLogFile As Boolean = True, Optional showInSyncLog As Boolean = True, Optional showMessageBox As Boolean = False, Optional showSyncLogAfterSyncCompleted As Boolean = False)
+        SyncLock collected
+            buffer(collected, target).AppendLine(message)
+            buffer(unflushed, target).AppendLine(Now.ToString("yyyy-MM-dd HH:mm:ss ") & message)
+        End SyncLock
+    End Sub
+
+    Public Shared Sub logHartmannSync(message As String, Optional writeToLogFile As Boolean = True, Optional showInSyncLog As Boolean = True, Optional showMessageBox As Boolean = False, Optional showSyncLogAfterSyncCompleted As Boolean = False)
+        logToTargetSync(SyncTarget.Hartmann, message, writeToLogFile, showInSyncLog, showMessageBox, showSyncLogAfterSyncCompleted)
+    End Sub
+
+    Public Shared Function getTargetSyncCollectedMessages(target As SyncTarget) As String
+        SyncLock collected
+            Return buffer(collected, target).ToString()
+        End SyncLock
+    End Function
+
+    Public Shared Sub clearTargetSyncCollectedMessages(target As SyncTarget)
+        SyncLock collected
+            buffer(collected, target).Clear()
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' Appends the target's messages since the last flush to its log file.
+    ''' </summary>
+    Public Shared Sub flushSyncLogToFolder(target As SyncTarget)
+        SyncLock collected
+            Directory.CreateDirectory(LogFolder)
+            File.AppendAllText(Path.Combine(LogFolder, target.ToString() & ".log"), buffer(unflushed, target).ToString())
+            buffer(unflushed, target).Clear()
+        End SyncLock
+    End Sub
+
+    Private Shared Sub writeGeneral(level As String, message As String)
+        SyncLock collected
+            Directory.CreateDirectory(LogFolder)
+            File.AppendAllText(Path.Combine(LogFolder, "general.log"), Now.ToString("yyyy-MM-dd HH:mm:ss ") & level & " " & message & Environment.NewLine)
+        End SyncLock
+    End Sub
+
+    Public Shared Sub logError(ex As Exception, message As String, Optional writeToLogFile As Boolean = True, Optional showMessageBox As Boolean = False)
+        writeGeneral("ERROR", message & If(IsNothing(ex), "", Environment.NewLine & ex.ToString()))
+        Console.Error.WriteLine("ERROR " & message & If(IsNothing(ex), "", ": " & ex.Message))
+    End Sub
+
+    Public Shared Sub logDebug(message As String, Optional writeToLogFile As Boolean = False, Optional sender As Object = Nothing)
+        writeGeneral("DEBUG", message)
+    End Sub
+
+End Class

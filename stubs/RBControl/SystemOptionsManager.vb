@@ -1,0 +1,43 @@
+' Stand-in for the ERP framework (RBControl): the system options, rows (name, value) of the table
+' SysOpt in the main database.
+Imports RBControl.DBs
+
+Public Class SystemOptionsManager
+
+    ''' <summary>
+    ''' The value of the option, Nothing when it has no row.
+    ''' </summary>
+    Public Shared Function getOption(name As String) As String
+        Dim rows = DataBaseManager.getDataTable("SELECT value FROM SysOpt WHERE name = @p0", Configs.DranolorNGConfig.RootNameSpace, name).Rows
+        Return If(rows.Count > 0 AndAlso Not IsDBNull(rows(0)(0)), rows(0)(0).ToString(), Nothing)
+    End Function
+
+    Private Shared Function getBoolean(name As String) As Boolean
+        Return "true".Equals(getOption(name), StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    Public Shared ReadOnly Property HartmannTransmissionPath As String
+        Get
+            Return getOption(NameOf(HartmannTransmissionPath))
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property HartmannServer As String
+        Get
+            Return getOption(NameOf(HartmannServer))
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property HartmannModuleEnabled As Boolean
+        Get
+            Return getBoolean(NameOf(HartmannModuleEnabled))
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property DefaultDropShipment As Boolean
+        Get
+            Return getBoolean(NameOf(DefaultDropShipment))
+        End Get
+    End Property
+
+End Class
