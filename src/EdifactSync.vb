@@ -48,7 +48,7 @@ Public Class EdifactSync
     Protected Overrides Property _TRANSFER_TOKEN As TransferTokens = TransferTokens.edifact
     Public Overrides Property SYNC_TARGET As LogManager.SyncTarget = SyncTarget.edifact
     Protected Overrides Property _transmissionPath As String = SystemOptionsManager.LohmannRauscherTransmissionPath
-    Protected Overrides Property aclResource As ACLResource.TagResource = ACLResource.TagResource.sync_edifact
+    Protected Overrides Property aclResource As ACLResource.TagResource = ACLs.ACLResource.TagResource.sync_edifact
 
     Private Const customer_extrafield_LRCustomerNo As String = "LRCustomerNo"
 
@@ -625,9 +625,9 @@ Public Class EdifactSync
             ' speichern der Datei
             logEdifactSync("Speichere Stapeldatei für " & varCountGefunden & " Bestellungen unter " & varTempBestellTxt, True, True)
 
-            ' RenameFile takes only the new name, so the file stays in localUploadPath. The name
-            ' differs from bestellungTxtPath only in case, which Windows file names ignore.
-            My.Computer.FileSystem.RenameFile(varTempBestellTxt, "Bestellung.txt")
+            ' RenameFile takes only the new name, so the file stays in localUploadPath under the
+            ' name of bestellungTxtPath, which downloadFiles uploads.
+            My.Computer.FileSystem.RenameFile(varTempBestellTxt, "bestellung.txt")
 
             Return True
         Catch ex As Exception

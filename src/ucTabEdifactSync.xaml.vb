@@ -183,7 +183,7 @@ Public Class UCTabEdifactSync
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
-
+        AddHandler edifactSync.SyncFinishedDisplayMessages, AddressOf handleSyncFinished
 
     End Sub
 

@@ -18,7 +18,7 @@ Module Program
             arguments.RemoveRange(dataIndex, 2)
         End If
         If arguments.Count <> 2 Then
-            Console.WriteLine("SyncHost [--data FOLDER] Hartmann STEP" & Environment.NewLine &
+            Console.WriteLine("SyncHost [--data FOLDER] Hartmann|Edifact STEP" & Environment.NewLine &
                               "  STEP: " & String.Join(", ", [Enum].GetNames(GetType(BaseSync.BackgroundThreadType)).Skip(1)))
             Return 2
         End If
@@ -32,6 +32,8 @@ Module Program
         Select Case arguments(0).ToLower()
             Case "hartmann"
                 sync = New HartmannSync()
+            Case "edifact"
+                sync = New EdifactSync()
             Case Else
                 Console.WriteLine("Unbekanntes Ziel: " & arguments(0))
                 Return 2

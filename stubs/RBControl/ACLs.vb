@@ -8,14 +8,25 @@ Namespace ACLs
         Public Enum TagResource
             hartmannsync
             sync_edifact
+            RBCEdifactSync
         End Enum
     End Class
 
     Public Class ACLOperation
         Public Enum ACLOperationType
             bearbeiten
+            OP
             OP_write
         End Enum
+    End Class
+
+    ''' <summary>
+    ''' The same check under the name the tabs use.
+    ''' </summary>
+    Public Class ACLControl
+        Public Class ACLController
+            Inherits RBControl.ACLControl.ACLController
+        End Class
     End Class
 
 End Namespace

@@ -100,7 +100,14 @@ Public MustInherit Class BaseClassData
     ''' Creates the table of every business class, and adds columns that an older file lacks.
     ''' </summary>
     Friend Shared Sub createTables(con As SqliteConnection)
-        For Each t In GetType(BaseClassData).Assembly.GetTypes().Where(Function(x) x.IsSubclassOf(GetType(BaseClassData)) AndAlso Not x.IsAbstract)
+        Dim types As Type()
+        Try
+            types = GetType(BaseClassData).Assembly.GetTypes()
+        Catch ex As ReflectionTypeLoadException
+            ' Where WPF is missing, the screen classes of this assembly cannot be loaded.
+            types = ex.Types
+        End Try
+        For Each t In types.Where(Function(x) x IsNot Nothing AndAlso x.IsSubclassOf(GetType(BaseClassData)) AndAlso Not x.IsAbstract)
             DataBaseManager.executeNonQuery(con, "CREATE TABLE IF NOT EXISTS " & t.Name & " (" & keyName(t) & " INTEGER PRIMARY KEY AUTOINCREMENT)")
             Dim existing As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
             Using reader = DataBaseManager.createCommand(con, "PRAGMA table_info(" & t.Name & ")").ExecuteReader()

@@ -10,6 +10,28 @@ Public Class Customer
     Public Property street As String
     Public Property location As String
     Public Property postcode As String
+    Public Property customerMed As String
+
+    ''' <summary>
+    ''' The customer's extra fields are the columns of the table CustomerExtraField.
+    ''' </summary>
+    Public ReadOnly Property extraFieldTableAvailable As Boolean
+        Get
+            Return DBs.DataBaseManager.getDataTable("SELECT name FROM sqlite_master WHERE type = 'table' AND name = 'CustomerExtraField'", RootNameSpace).Rows.Count > 0
+        End Get
+    End Property
+
+    Public ReadOnly Property extraFieldRow As DataRow
+        Get
+            Dim rows = DBs.DataBaseManager.getDataTable("SELECT * FROM CustomerExtraField WHERE customerID = @p0", RootNameSpace, customerID).Rows
+            Return If(rows.Count > 0, rows(0), Nothing)
+        End Get
+    End Property
+
+    Public Function extraFieldAvailable(name As String) As Boolean
+        Dim row = extraFieldRow
+        Return Not IsNothing(row) AndAlso row.Table.Columns.Contains(name) AndAlso Not String.IsNullOrEmpty(row(name).ToString())
+    End Function
 
     Public Overrides ReadOnly Property translatedFullDocumentName As String
         Get
@@ -32,6 +54,11 @@ Public Class Article
     Public Property orderArticleNo As String
     Public Property isDeletedState As Boolean
     Public Property successorArticleID As Integer?
+    Public Property isSerialNumberArticle As Boolean
+    Public Property isLotNumberArticle As Boolean
+    Public Property externalInventoryLocation As String
+    Public Property isLocationConfirmed As Boolean
+    Public Property stockRotation As StockRotation
 
     Public ReadOnly Property successorArticle As Article
         Get
@@ -142,7 +169,32 @@ Public Class MandatePosition
     Public Property amount As Decimal
     Public Property dropShipment As Boolean
     Public Property position As Integer?
+    Public Property ordersPositionID As Integer?
+    Public Property bookedAmount As Decimal
+    Public Property deliverableAmount As Decimal
+    Public Property preDeliverableAmount As Decimal
+    Public Property deliveryDate As Date?
+    Public Property dropShipmentOutgoingStockRotationID As Integer?
+    Public Property dropShipmentOutgoingStockRotation As StockRotation
+
+    Private _mandate As Mandate
+
+    ''' <summary>
+    ''' The mandate of the position; loaded with this position in its list of positions.
+    ''' </summary>
     Public Property mandate As Mandate
+        Get
+            If IsNothing(_mandate) AndAlso mandateID.HasValue Then
+                _mandate = ObjectCreationManager.getObjectByID(mandateID.Value, GetType(Mandate), RootNameSpace)
+                Dim index = _mandate.mandatePositions.FindIndex(Function(p) p.mandatePositionID = mandatePositionID)
+                If index >= 0 Then _mandate.mandatePositions(index) = Me
+            End If
+            Return _mandate
+        End Get
+        Set(value As Mandate)
+            _mandate = value
+        End Set
+    End Property
 
     Public ReadOnly Property articleProp As Article
         Get
@@ -177,6 +229,7 @@ Public Class MandatePosition
     End Property
 
     Public Overrides Function Save() As Integer
+        If Not IsNothing(dropShipmentOutgoingStockRotation) Then dropShipmentOutgoingStockRotationID = dropShipmentOutgoingStockRotation.Save()
         MyBase.Save()
         mandatePositionMed.mandatePositionID = mandatePositionID
         mandatePositionMed.RootNameSpace = RootNameSpace
@@ -192,5 +245,6 @@ Public Class MandatePositionMed
     Public Property mandatePositionMedID As Integer?
     Public Property mandatePositionID As Integer?
     Public Property medicalSupply As Boolean
+    Public Property CMDeliveryNo As String
 
 End Class

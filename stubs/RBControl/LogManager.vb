@@ -9,8 +9,14 @@ Public Class LogManager
 
     Public Enum SyncTarget
         edifact
+        EdifactSync = edifact
         Hartmann
     End Enum
+
+    ''' <summary>
+    ''' Asks the screen of the target to show its collected messages.
+    ''' </summary>
+    Public Shared Event SyncFinishedDisplayMsg(target As SyncTarget, success As Boolean)
 
     Private Shared ReadOnly collected As New Dictionary(Of SyncTarget, StringBuilder)
     Private Shared ReadOnly unflushed As New Dictionary(Of SyncTarget, StringBuilder)
@@ -38,6 +44,14 @@ Public Class LogManager
 
     Public Shared Sub logHartmannSync(message As String, Optional writeToLogFile As Boolean = True, Optional showInSyncLog As Boolean = True, Optional showMessageBox As Boolean = False, Optional showSyncLogAfterSyncCompleted As Boolean = False)
         logToTargetSync(SyncTarget.Hartmann, message, writeToLogFile, showInSyncLog, showMessageBox, showSyncLogAfterSyncCompleted)
+    End Sub
+
+    Public Shared Sub logEdifactSync(message As String, Optional writeToLogFile As Boolean = True, Optional showInSyncLog As Boolean = True, Optional showMessageBox As Boolean = False, Optional showSyncLogAfterSyncCompleted As Boolean = False)
+        logToTargetSync(SyncTarget.edifact, message, writeToLogFile, showInSyncLog, showMessageBox, showSyncLogAfterSyncCompleted)
+    End Sub
+
+    Public Shared Sub pleaseRaiseSyncFinishedDisplayMsgEvent(target As SyncTarget, success As Boolean)
+        RaiseEvent SyncFinishedDisplayMsg(target, success)
     End Sub
 
     Public Shared Function getTargetSyncCollectedMessages(target As SyncTarget) As String
@@ -73,6 +87,23 @@ Public Class LogManager
     Public Shared Sub logError(ex As Exception, message As String, Optional writeToLogFile As Boolean = True, Optional showMessageBox As Boolean = False)
         writeGeneral("ERROR", message & If(IsNothing(ex), "", Environment.NewLine & ex.ToString()))
         Console.Error.WriteLine("ERROR " & message & If(IsNothing(ex), "", ": " & ex.Message))
+    End Sub
+
+    Public Shared Sub logInfo(message As String, Optional writeToLogFile As Boolean = True, Optional showMessageBox As Boolean = False)
+        writeGeneral("INFO", message)
+    End Sub
+
+    ''' <summary>
+    ''' The ERP shows the message in a box; here it is logged and written to the console.
+    ''' </summary>
+    Public Shared Sub logInfoMessageBox(message As String, title As String, Optional writeToLogFile As Boolean = True, Optional showMessageBox As Boolean = True)
+        writeGeneral("INFO", title & ": " & message)
+        Console.WriteLine(title & ": " & message)
+    End Sub
+
+    Public Shared Sub logAccessDenied(ex As Exception, message As String, Optional showMessageBox As Boolean = True)
+        writeGeneral("DENIED", message)
+        Console.Error.WriteLine("DENIED " & message)
     End Sub
 
     Public Shared Sub logDebug(message As String, Optional writeToLogFile As Boolean = False, Optional sender As Object = Nothing)

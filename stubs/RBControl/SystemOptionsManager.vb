@@ -16,6 +16,53 @@ Public Class SystemOptionsManager
         Return "true".Equals(getOption(name), StringComparison.OrdinalIgnoreCase)
     End Function
 
+    Private Shared _deliveryServiceList As List(Of Dictionary)
+
+    Private Shared Function getInteger(name As String) As Integer?
+        Dim value = getOption(name)
+        Return If(String.IsNullOrEmpty(value), CType(Nothing, Integer?), Integer.Parse(value))
+    End Function
+
+    Public Shared ReadOnly Property DranoLorModuleEnabled As Boolean
+        Get
+            Return getBoolean(NameOf(DranoLorModuleEnabled))
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property EdifactModuleEnabled As Boolean
+        Get
+            Return getBoolean(NameOf(EdifactModuleEnabled))
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property LohmannRauscherTransmissionPath As String
+        Get
+            Return getOption(NameOf(LohmannRauscherTransmissionPath))
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property LohmannRauscherServer As String
+        Get
+            Return getOption(NameOf(LohmannRauscherServer))
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property LohmannRauscherVendorID As Integer?
+        Get
+            Return getInteger(NameOf(LohmannRauscherVendorID))
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The delivery services: the Dictionary entries named "DeliveryService", read once.
+    ''' </summary>
+    Public Shared ReadOnly Property DeliveryServiceList As List(Of Dictionary)
+        Get
+            If IsNothing(_deliveryServiceList) Then _deliveryServiceList = ObjectCreationManager.getListByFilter("dictionaryName = 'DeliveryService'", GetType(Dictionary), Configs.WiwamedNGConfig.RootNameSpace).Cast(Of Dictionary).ToList()
+            Return _deliveryServiceList
+        End Get
+    End Property
+
     Public Shared ReadOnly Property HartmannTransmissionPath As String
         Get
             Return getOption(NameOf(HartmannTransmissionPath))
