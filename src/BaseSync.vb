@@ -40,10 +40,12 @@ Public MustInherit Class BaseSync
     Protected Overridable Property transferFilenames As New Dictionary(Of ShopFileType, String)
 
     Public Property isNightlyAutoSyncRunning As Boolean = False
+    Public Property lastAutoSyncStart As Date
 
     Protected _waitScreen As windowWaitScreen
     Private _ftpManager As FTPManager
     Protected currentBackgroundThread As Thread
+    Private nightlyThread As Thread
 
     Public ReadOnly Property SYNC_TEST_MODE As Boolean
         Get
@@ -118,6 +120,56 @@ Public MustInherit Class BaseSync
         currentBackgroundThread.Join()
         Return Not IsNothing(result) AndAlso (Not TypeOf result Is Boolean OrElse CBool(result))
     End Function
+
+    ''' <summary>
+    ''' The nightly run: transmits, processes article data and processes orders, one step after
+    ''' the other on a background thread, then mails the result. Nothing asks the user while
+    ''' isNightlyAutoSyncRunning is set. Returns the run's thread, or Nothing while a run is going.
+    ''' </summary>
+    Public Function startNightlyAutoSync() As Thread
+        If isNightlyAutoSyncRunning Then
+            LogManager.logDebug(germanTargetName & ": Nachtabgleich läuft bereits.")
+            Return Nothing
+        End If
+        isNightlyAutoSyncRunning = True
+        lastAutoSyncStart = Now
+        LogManager.clearTargetSyncCollectedMessages(SYNC_TARGET)
+        nightlyThread = New Thread(
+            Sub()
+                Dim success = True
+                Try
+                    For Each threadType In {BackgroundThreadType.Daten_Uebertragen, BackgroundThreadType.Artikel_Verarbeiten, BackgroundThreadType.Bestellungen_Verarbeiten}
+                        LogManager.logToTargetSync(SYNC_TARGET, germanTargetName & " Nachtabgleich: " & threadType.ToString())
+                        success = startProcess(threadType) AndAlso success
+                    Next
+                    LogManager.mailNightSyncRunResult(SYNC_TARGET, success, lastAutoSyncStart)
+                Finally
+                    LogManager.flushSyncLogToFolder(SYNC_TARGET)
+                    isNightlyAutoSyncRunning = False
+                End Try
+            End Sub) With {.IsBackground = True, .Name = germanTargetName & " Nachtabgleich"}
+        nightlyThread.Start()
+        Return nightlyThread
+    End Function
+
+    ''' <summary>
+    ''' Ends a run that hangs: its current step and the nightly run.
+    ''' </summary>
+    Public Sub killBackgroundThread()
+        For Each thread In {currentBackgroundThread, nightlyThread}
+            If Not IsNothing(thread) AndAlso thread.IsAlive Then thread.Abort()
+        Next
+        isNightlyAutoSyncRunning = False
+        If Not IsNothing(_waitScreen) Then _waitScreen.closeWaitScreen()
+        LogManager.logToTargetSync(SYNC_TARGET, germanTargetName & ": Hintergrundprozess beendet.")
+    End Sub
+
+    ''' <summary>
+    ''' Called when a step a user started has finished; a subclass raises its
+    ''' SyncFinishedDisplayMessages here, since VB raises an event only in its declaring class.
+    ''' </summary>
+    Protected Overridable Sub syncFinished(success As Boolean)
+    End Sub
 
     Private Function runStep(threadType As BackgroundThreadType) As Object
         Select Case threadType

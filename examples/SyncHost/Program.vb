@@ -5,8 +5,9 @@ Imports RBControl.DBs
 
 ''' <summary>
 ''' Does the ERP host's part: creates the sync class named on the command line, as the tabs do,
-''' runs one step through startProcess and prints the target's collected messages. A new data
-''' folder is seeded first.
+''' runs one step through startProcess, or the nightly run or a Bergmann image step as the
+''' Bergmann tab does, and prints the target's collected messages. A new data folder is seeded
+''' first.
 ''' </summary>
 Module Program
 
@@ -18,8 +19,9 @@ Module Program
             arguments.RemoveRange(dataIndex, 2)
         End If
         If arguments.Count <> 2 Then
-            Console.WriteLine("SyncHost [--data FOLDER] Hartmann|Edifact STEP" & Environment.NewLine &
-                              "  STEP: " & String.Join(", ", [Enum].GetNames(GetType(BaseSync.BackgroundThreadType)).Skip(1)))
+            Console.WriteLine("SyncHost [--data FOLDER] Hartmann|Edifact|Bergmann STEP" & Environment.NewLine &
+                              "  STEP: " & String.Join(", ", [Enum].GetNames(GetType(BaseSync.BackgroundThreadType)).Skip(1)) & ", Nachtabgleich" & Environment.NewLine &
+                              "  Bergmann also: Bilder_Herunterladen, Bilder_Verarbeiten")
             Return 2
         End If
 
@@ -34,12 +36,26 @@ Module Program
                 sync = New HartmannSync()
             Case "edifact"
                 sync = New EdifactSync()
+            Case "bergmann"
+                sync = New BergmannSync()
             Case Else
                 Console.WriteLine("Unbekanntes Ziel: " & arguments(0))
                 Return 2
         End Select
 
-        Dim ok = sync.startProcess(DirectCast([Enum].Parse(GetType(BaseSync.BackgroundThreadType), arguments(1), True), BaseSync.BackgroundThreadType))
+        Dim ok As Boolean
+        Select Case arguments(1).ToLower()
+            Case "nachtabgleich"
+                sync.startNightlyAutoSync().Join()
+                ok = True
+                Console.WriteLine("Ergebnis-Mail in " & Path.Combine(DataBaseManager.DataFolder, "mail"))
+            Case "bilder_herunterladen"
+                ok = DirectCast(sync, BergmannSync).downloadAndExtractImageFiles()
+            Case "bilder_verarbeiten"
+                ok = DirectCast(sync, BergmannSync).syncArticleImagesFromDirectory(False, False) > 0
+            Case Else
+                ok = sync.startProcess(DirectCast([Enum].Parse(GetType(BaseSync.BackgroundThreadType), arguments(1), True), BaseSync.BackgroundThreadType))
+        End Select
 
         Console.WriteLine(LogManager.getTargetSyncCollectedMessages(sync.SYNC_TARGET))
         Console.WriteLine(arguments(0) & " " & arguments(1) & ": " & If(ok, "OK", "fehlgeschlagen"))

@@ -27,12 +27,19 @@ Module Seed
             {"LohmannRauscherTransmissionPath", Path.Combine(folder, "edifact")},
             {"LohmannRauscherServer", "127.0.0.1:2121"},
             {"LohmannRauscherUser", "garnovel"},
-            {"LohmannRauscherPassword", "garnovel"}
+            {"LohmannRauscherPassword", "garnovel"},
+            {"BergmannShopModuleEnabled", "true"},
+            {"BergmannShopVendorID", "8"},
+            {"BergmannShopTransmissionPath", Path.Combine(folder, "bergmann")},
+            {"BergmannShopServer", "127.0.0.1:2121"},
+            {"BergmannShopUser", "garnovel"},
+            {"BergmannShopPassword", "garnovel"},
+            {"ArticleImagePath", Path.Combine(folder, "images")}
         }
         For Each pair In options
             DataBaseManager.executeNonQuery("INSERT OR REPLACE INTO SysOpt (name, value) VALUES (@p0, @p1)", main, pair.Key, pair.Value)
         Next
-        DataBaseManager.executeNonQuery("INSERT INTO ACL (operation, resource) VALUES ('bearbeiten', 'hartmannsync'), ('OP_write', 'sync_edifact'), ('OP', 'RBCEdifactSync')", main)
+        DataBaseManager.executeNonQuery("INSERT INTO ACL (operation, resource) VALUES ('bearbeiten', 'hartmannsync'), ('OP_write', 'sync_edifact'), ('OP', 'RBCEdifactSync'), ('execute', 'BergmannSyncResource')", main)
         DataBaseManager.executeNonQuery("CREATE TABLE CustomerExtraField (customerID INTEGER PRIMARY KEY, LRCustomerNo TEXT)", main)
         DataBaseManager.executeNonQuery("INSERT INTO CustomerExtraField VALUES (10001, '98765'), (10002, '98766')", main)
 
@@ -42,6 +49,7 @@ Module Seed
         article.articleMed.shippingUnit = 10
         article.Save()
         Call New Vendor With {.vendorID = 7, .name1 = "Lohmann & Rauscher"}.Save()
+        Call New Vendor With {.vendorID = 8, .name1 = "Bergmann"}.Save()
         Dim order As New Orders With {.vendorID = 7, .deliveryCustomerID = 10001, .headerText = "Bitte liefern", .dropShipment = True}
         order.ordersPositions.Add(New OrdersPosition With {.articleID = article.articleID, .articleNo = article.articleNo, .orderArticleNo = article.orderArticleNo, .amount = 5})
         order.Save()
@@ -53,11 +61,15 @@ Module Seed
             File.Copy(sample, Path.Combine(hartmannDownload, Path.GetFileName(sample)), True)
         Next
 
-        For Each ftpFolder In {"incoming", "outgoing", "ORDERS"}
+        Directory.CreateDirectory(Path.Combine(folder, "images"))
+        For Each ftpFolder In {"incoming", "outgoing", "ORDERS", "images", "download", "upload"}
             Directory.CreateDirectory(Path.Combine(folder, "ftp", ftpFolder))
         Next
         Using zip = ZipFile.Open(Path.Combine(folder, "ftp", "outgoing", "DE_ATOS_1001.zip"), ZipArchiveMode.Create)
             zip.CreateEntryFromFile(Path.Combine(samples, "DE_ATOS_1001.edi"), "DE_ATOS_1001.edi")
+        End Using
+        Using zip = ZipFile.Open(Path.Combine(folder, "ftp", "images", "bilder.zip"), ZipArchiveMode.Create)
+            zip.CreateEntryFromFile(Path.Combine(samples, "A100.png"), "A100.png")
         End Using
     End Sub
 

@@ -9,6 +9,7 @@ Namespace ACLs
             hartmannsync
             sync_edifact
             RBCEdifactSync
+            BergmannSyncResource
         End Enum
     End Class
 
@@ -17,6 +18,7 @@ Namespace ACLs
             bearbeiten
             OP
             OP_write
+            execute
         End Enum
     End Class
 

@@ -59,6 +59,7 @@ Public Class Article
     Public Property externalInventoryLocation As String
     Public Property isLocationConfirmed As Boolean
     Public Property stockRotation As StockRotation
+    Public Property imagePath As String
 
     Public ReadOnly Property successorArticle As Article
         Get

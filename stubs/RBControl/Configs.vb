@@ -14,6 +14,7 @@ Namespace Configs
 
     Public Class GarnoVelConfig
         Public Shared Property RootNameSpace As String = "GarnoVel"
+        Public Shared Property NightModeAutoSync As Boolean
     End Class
 
     ''' <summary>

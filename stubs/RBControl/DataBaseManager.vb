@@ -79,6 +79,7 @@ Namespace DBs
         Public Enum TransferTokens
             edifact
             Hartmann
+            Bergmann
         End Enum
 
         ''' <summary>
@@ -87,7 +88,8 @@ Namespace DBs
         ''' </summary>
         Public Shared ReadOnly transferSyncTags As New Dictionary(Of TransferTokens, String) From {
             {TransferTokens.edifact, "EDIFACT-LR"},
-            {TransferTokens.Hartmann, "HARTMANN"}
+            {TransferTokens.Hartmann, "HARTMANN"},
+            {TransferTokens.Bergmann, "BERGMANN"}
         }
 
     End Class

@@ -17,6 +17,8 @@ Public Class FTPManager
         Select Case target
             Case LogManager.SyncTarget.edifact
                 Return "LohmannRauscher"
+            Case LogManager.SyncTarget.Bergmann
+                Return "BergmannShop"
             Case Else
                 Return target.ToString()
         End Select

@@ -11,6 +11,7 @@ Public Class LogManager
         edifact
         EdifactSync = edifact
         Hartmann
+        Bergmann
     End Enum
 
     ''' <summary>
@@ -48,6 +49,41 @@ Public Class LogManager
 
     Public Shared Sub logEdifactSync(message As String, Optional writeToLogFile As Boolean = True, Optional showInSyncLog As Boolean = True, Optional showMessageBox As Boolean = False, Optional showSyncLogAfterSyncCompleted As Boolean = False)
         logToTargetSync(SyncTarget.edifact, message, writeToLogFile, showInSyncLog, showMessageBox, showSyncLogAfterSyncCompleted)
+    End Sub
+
+    Public Shared Sub logBergmannSync(message As String, Optional writeToLogFile As Boolean = True, Optional showInSyncLog As Boolean = True, Optional showMessageBox As Boolean = False, Optional showSyncLogAfterSyncCompleted As Boolean = False)
+        logToTargetSync(SyncTarget.Bergmann, message, writeToLogFile, showInSyncLog, showMessageBox, showSyncLogAfterSyncCompleted)
+    End Sub
+
+    ''' <summary>
+    ''' The folder the result mails of the nightly runs are dropped in, as .eml files.
+    ''' </summary>
+    Public Shared Property MailPickupFolder As String
+
+    ''' <summary>
+    ''' Mails the result of a target's nightly run with its collected messages.
+    ''' </summary>
+    Public Shared Sub mailNightSyncRunResult(target As SyncTarget, success As Boolean, syncStart As Date, Optional isTest As Boolean = False)
+        Dim folder = If(MailPickupFolder, Path.Combine(DataBaseManager.DataFolder, "mail"))
+        Directory.CreateDirectory(folder)
+        Dim subject = If(isTest, "TEST: ", "") & target.ToString() & " Nachtabgleich vom " & syncStart.ToString("dd.MM.yyyy HH:mm") & If(success, " erfolgreich", " fehlgeschlagen")
+        Using client As New Net.Mail.SmtpClient("localhost") With {.DeliveryMethod = Net.Mail.SmtpDeliveryMethod.SpecifiedPickupDirectory, .PickupDirectoryLocation = folder},
+              mail As New Net.Mail.MailMessage("garnovel@localhost", "nachtabgleich@localhost", subject, getTargetSyncCollectedMessages(target))
+            client.Send(mail)
+        End Using
+        writeGeneral("INFO", "Mail: " & subject)
+    End Sub
+
+    ''' <summary>
+    ''' Opens the log file with the collected messages of all targets.
+    ''' </summary>
+    Public Shared Sub openCollectedLogMessageFile()
+        Dim file = Path.Combine(LogFolder, "collected.log")
+        SyncLock collected
+            Directory.CreateDirectory(LogFolder)
+            IO.File.WriteAllText(file, String.Join(Environment.NewLine, collected.Select(Function(c) "[" & c.Key.ToString() & "]" & Environment.NewLine & c.Value.ToString())))
+        End SyncLock
+        Process.Start(file)
     End Sub
 
     Public Shared Sub pleaseRaiseSyncFinishedDisplayMsgEvent(target As SyncTarget, success As Boolean)

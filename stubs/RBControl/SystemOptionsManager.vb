@@ -63,6 +63,36 @@ Public Class SystemOptionsManager
         End Get
     End Property
 
+    Public Shared ReadOnly Property BergmannShopModuleEnabled As Boolean
+        Get
+            Return getBoolean(NameOf(BergmannShopModuleEnabled))
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property BergmannShopTransmissionPath As String
+        Get
+            Return getOption(NameOf(BergmannShopTransmissionPath))
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property BergmannShopServer As String
+        Get
+            Return getOption(NameOf(BergmannShopServer))
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property BergmannShopVendorID As Integer?
+        Get
+            Return getInteger(NameOf(BergmannShopVendorID))
+        End Get
+    End Property
+
+    Public Shared ReadOnly Property ArticleImagePath As String
+        Get
+            Return getOption(NameOf(ArticleImagePath))
+        End Get
+    End Property
+
     Public Shared ReadOnly Property HartmannTransmissionPath As String
         Get
             Return getOption(NameOf(HartmannTransmissionPath))

@@ -35,7 +35,13 @@ End Class
 Public Class L0BasicTabContent
     Inherits UserControl
 
-    Public Shared Property GlobalWindow As HostWindow = New HostWindow()
+    Private Shared ReadOnly host As New HostWindow()
+
+    Public ReadOnly Property GlobalWindow As HostWindow
+        Get
+            Return host
+        End Get
+    End Property
 
     Protected ReadOnly Property RootNameSpace As String
         Get
