@@ -18,6 +18,7 @@ Public MustInherit Class BaseSync
         OrdersIncoming
         OrdersToSend
         OrderReturnInhouse
+        ArticleData
     End Enum
 
     Public Enum BackgroundThreadType
@@ -38,6 +39,16 @@ Public MustInherit Class BaseSync
     Protected Overridable Property aclResource As ACLResource.TagResource
     Protected Overridable Property _SYNC_TEST_MODE As Boolean = False
     Protected Overridable Property transferFilenames As New Dictionary(Of ShopFileType, String)
+
+    ''' <summary>
+    ''' The generic shop steps: the shop's vendor of the articles, and the shop's names of the
+    ''' article columns (in the article file and in the order file's positions).
+    ''' </summary>
+    Protected Overridable Property shopVendorID As Integer?
+    Protected Overridable Property shopColumnNames As ShopColumnNames
+
+    Private Const shopServerDownloadFolder As String = "/download/"
+    Private Const shopServerUploadFolder As String = "/upload/"
 
     Public Property isNightlyAutoSyncRunning As Boolean = False
     Public Property lastAutoSyncStart As Date
@@ -200,16 +211,207 @@ Public MustInherit Class BaseSync
         End Try
     End Function
 
+    ''' <summary>
+    ''' The shop's transfer: sends the waiting upload files (OrdersToSend) to the server folder
+    ''' /upload/ and archives them, then fetches the files of /download/ that match one of the
+    ''' other transferFilenames into the download folder (an older local copy is renamed "...x")
+    ''' and, outside test mode, deletes them on the server. Returns the number fetched, Nothing on
+    ''' failure.
+    ''' </summary>
     Protected Overridable Function downloadFiles(fileType As ShopFileType) As Integer?
-        Throw New NotSupportedException(germanTargetName & ": Datenübertragung")
+        Dim fetched As New List(Of String)
+        Try
+            If Not ACLControl.ACLController.IsGranted(ACLOperation.ACLOperationType.bearbeiten, aclResource.ToString, RootNameSpace) Then
+                Throw New UnauthorizedAccessException("Schreibzugriff (Bearbeiten) auf " & germanTargetName & "-Sync verweigert.")
+            End If
+            LogManager.clearTargetSyncCollectedMessages(SYNC_TARGET)
+            LogManager.logToTargetSync(SYNC_TARGET, germanTargetName & " Datenübertragung gestartet")
+            waitScreen.updateProgressMajor(germanTargetName & " Datenübertragung..", 0, 1)
+
+            If Not ftpManager.checkCredentials(SYNC_TARGET) Then Throw New Exception("Verbindung zu " & germanTargetName & "-Server nicht möglich, Zugangsdaten nicht konfiguriert.")
+            If Not ftpManager.connect(SYNC_TARGET) Then Throw New Exception("Verbindung zu " & germanTargetName & "-Server fehlgeschlagen.")
+
+            If transferFilenames.ContainsKey(ShopFileType.OrdersToSend) Then
+                For Each file In Directory.GetFiles(localUploadPath, transferFilenames(ShopFileType.OrdersToSend))
+                    If Not ftpManager.uploadFile(file, shopServerUploadFolder, True, SYNC_TEST_MODE) Then Throw New Exception("Upload von " & Path.GetFileName(file) & " fehlgeschlagen.")
+                    LogManager.logToTargetSync(SYNC_TARGET, "- " & Path.GetFileName(file) & " gesendet")
+                    archiveFiles(0, file)
+                Next
+            End If
+
+            Dim patterns = transferFilenames.Where(Function(x) x.Key <> ShopFileType.OrdersToSend).Select(Function(x) x.Value).ToList()
+            For Each fileName In ftpManager.readFileNames(shopServerDownloadFolder).Where(Function(f) patterns.Any(Function(p) f Like p))
+                If File.Exists(localDownloadPath & fileName) Then
+                    Dim moved = fileName
+                    Do
+                        moved = Path.GetFileNameWithoutExtension(moved) & "x" & Path.GetExtension(fileName)
+                    Loop While File.Exists(localDownloadPath & moved)
+                    File.Move(localDownloadPath & fileName, localDownloadPath & moved)
+                End If
+                If Not ftpManager.downloadFile(shopServerDownloadFolder & fileName, localDownloadPath & fileName, fileName, True) Then
+                    Throw New Exception("Failed downloading file " & shopServerDownloadFolder & fileName)
+                End If
+                If Not SYNC_TEST_MODE AndAlso Not ftpManager.deleteFileOnServer(shopServerDownloadFolder & fileName) Then
+                    LogManager.logError(Nothing, fileName & " - auf " & germanTargetName & "-Server konnte nicht gelöscht werden!")
+                End If
+                fetched.Add(fileName)
+                LogManager.logToTargetSync(SYNC_TARGET, "- " & fileName & " empfangen")
+            Next
+
+            LogManager.logToTargetSync(SYNC_TARGET, "Datenübertragung: " & fetched.Count & " Dateien empfangen.", True, True, , True)
+            Return fetched.Count
+
+        Catch ex As Exception
+            LogManager.logToTargetSync(SYNC_TARGET, "Datenübertragung fehlgeschlagen. " & ex.Message, True, True, , True)
+            LogManager.logError(ex, germanTargetName & ": Datenübertragung fehlgeschlagen.")
+        Finally
+            ftpManager.disconnect()
+            LogManager.flushSyncLogToFolder(SYNC_TARGET)
+            If Not IsNothing(_waitScreen) Then _waitScreen.closeWaitScreen()
+            syncFinished(fetched.Count > 0)
+        End Try
+        Return Nothing
     End Function
 
+    ''' <summary>
+    ''' The value of the row's shop column, Nothing when the map or the file lacks the column.
+    ''' </summary>
+    Private Shared Function shopValue(row As DataRow, column As String) As String
+        If String.IsNullOrEmpty(column) OrElse Not row.Table.Columns.Contains(column) OrElse IsDBNull(row(column)) Then Return Nothing
+        Return row(column).ToString()
+    End Function
+
+    ''' <summary>
+    ''' The shop's article data: each row of the article files (ArticleData) becomes an article of
+    ''' the shop's vendor, a new one or the vendor's article with that number, its columns named
+    ''' by shopColumnNames. Each file is archived once read. False when a file cannot be read or
+    ''' saved.
+    ''' </summary>
     Protected Overridable Function artikel_verarbeiten_thread() As Boolean
-        Throw New NotSupportedException(germanTargetName & ": Artikel verarbeiten")
+        Dim count As Integer = 0
+        toggleDisableStuffDuringAutoProcessing(True)
+        Try
+            LogManager.logToTargetSync(SYNC_TARGET, germanTargetName & " Artikel-Verarbeitung gestartet")
+            If Not shopVendorID.HasValue Then Throw New Exception(germanTargetName & ": Lieferant-Nr. in den Systemoptionen nicht gesetzt.")
+            Dim datasets = getShopDatasets(ShopFileType.ArticleData)
+            If IsNothing(datasets) Then Return False
+
+            For Each ds In datasets
+                Dim table = ds.Tables.Cast(Of DataTable).First(Function(t) t.Columns.Contains(shopColumnNames.ShopArticleNo))
+                For Each row As DataRow In table.Rows
+                    Dim articleNo = shopValue(row, shopColumnNames.ShopArticleNo)
+                    waitScreen.updateProgressMinor(germanTargetName & " Artikel " & articleNo, count, table.Rows.Count)
+                    Dim article = ObjectCreationManager.getListByFilter("articleNo = @p0 AND vendorID = @p1", GetType(Article), RootNameSpace, articleNo, shopVendorID.Value).Cast(Of Article).FirstOrDefault()
+                    If IsNothing(article) Then article = New Article With {.articleNo = articleNo, .vendorID = shopVendorID}
+                    article.BeginEdit(article)
+                    article.description = shopValue(row, shopColumnNames.ShopArticleDescription1)
+                    article.description2 = shopValue(row, shopColumnNames.ShopArticleDescription2)
+                    article.isDeletedState = "gesperrt".Equals(shopValue(row, shopColumnNames.ShopArticleState), StringComparison.OrdinalIgnoreCase)
+                    If Not String.IsNullOrEmpty(shopValue(row, shopColumnNames.ShopShippingUnit)) Then article.articleMed.shippingUnit = Decimal.Parse(shopValue(row, shopColumnNames.ShopShippingUnit), Globalization.CultureInfo.InvariantCulture)
+                    article.articleMed.medicalSupply = shopValue(row, shopColumnNames.ShopMedicalSupply) = "1"
+                    LogManager.logToTargetSync(SYNC_TARGET, If(article.articleID.HasValue, "- aktualisiert: ", "- neu: ") & articleNo)
+                    article.Save()
+                    count += 1
+                Next
+                archiveFiles(1, ds.DataSetName)
+            Next
+
+            LogManager.logToTargetSync(SYNC_TARGET, count & " Artikel verarbeitet.", True, True, , True)
+            Return True
+
+        Catch ex As Exception
+            LogManager.logToTargetSync(SYNC_TARGET, germanTargetName & " Artikel-Verarbeitung fehlgeschlagen: " & ex.Message, True, True, , True)
+            LogManager.logError(ex, germanTargetName & " Artikel-Verarbeitung fehlgeschlagen")
+            Return False
+        Finally
+            toggleDisableStuffDuringAutoProcessing(True)
+            LogManager.flushSyncLogToFolder(SYNC_TARGET)
+            If Not IsNothing(_waitScreen) Then _waitScreen.closeWaitScreen()
+            syncFinished(count > 0)
+        End Try
     End Function
 
+    ''' <summary>
+    ''' The shop's orders: each order file (OrdersIncoming), a table Kopf (Bestellnummer,
+    ''' Kundennummer, Lieferkundennummer) and a table Position (the article number column of
+    ''' shopColumnNames, Menge), becomes one Mandate in the ExternalHub database, as HartmannSync
+    ''' does for its own format. An order imported before is skipped, an unknown customer leaves
+    ''' the file, an unknown article drops the position. Returns the number saved, Nothing on
+    ''' failure.
+    ''' </summary>
     Protected Overridable Function importCustomShopMandatesToExternalHubDB() As Integer?
-        Throw New NotSupportedException(germanTargetName & ": Bestellungen verarbeiten")
+        Dim importCount As Integer = 0
+        toggleDisableStuffDuringAutoProcessing(True)
+        Try
+            LogManager.logToTargetSync(SYNC_TARGET, germanTargetName & " Auftrags-Verarbeitung gestartet")
+            Dim datasets = getShopDatasets(ShopFileType.OrdersIncoming)
+            If IsNothing(datasets) Then Return Nothing
+
+            For Each ds In datasets
+                Dim head = ds.Tables("Kopf").Rows(0)
+                Dim orderNo = shopValue(head, "Bestellnummer")
+                Dim internalName = ExternalHubDB.transferSyncTags(_TRANSFER_TOKEN) & " " & orderNo
+                If ObjectCreationManager.getListByFilter("internalDescription = @p0", GetType(Mandate), ExternalHubConfig.RootNameSpace, internalName).Count > 0 Then
+                    LogManager.logToTargetSync(SYNC_TARGET, germanTargetName & " Auftrag " & orderNo & " wurde bereits übertragen und wird archiviert.", True, True, , True)
+                    archiveFiles(1, ds.DataSetName)
+                    Continue For
+                End If
+
+                Dim customer = DirectCast(ObjectCreationManager.getObjectByID(CInt(shopValue(head, "Kundennummer")), GetType(Customer), RootNameSpace), Customer)
+                If IsNothing(customer) Then
+                    LogManager.logToTargetSync(SYNC_TARGET, germanTargetName & " Auftrag " & orderNo & ": Kunde " & shopValue(head, "Kundennummer") & " nicht bekannt.", True, True, , True)
+                    Continue For
+                End If
+                Dim deliveryCustomerNo = shopValue(head, "Lieferkundennummer")
+                Dim deliveryCustomer = If(IsNumeric(deliveryCustomerNo), DirectCast(ObjectCreationManager.getObjectByID(CInt(deliveryCustomerNo), GetType(Customer), RootNameSpace), Customer), Nothing)
+
+                Dim newMandate As New Mandate()
+                newMandate.BeginEdit(newMandate)
+                newMandate.RootNameSpace = ExternalHubConfig.RootNameSpace
+                newMandate.internalDescription = internalName
+                newMandate.customerID = customer.customerID
+                newMandate.deliveryCustomerID = If(IsNothing(deliveryCustomer), customer, deliveryCustomer).customerID
+
+                For Each row As DataRow In ds.Tables("Position").Rows
+                    Dim articleNo = shopValue(row, shopColumnNames.ShopArticleNo)
+                    Dim article = ObjectCreationManager.getListByFilter("articleNo = @p0", GetType(Article), DranolorNGConfig.RootNameSpace, articleNo).Cast(Of Article).FirstOrDefault()
+                    If IsNothing(article) Then
+                        LogManager.logToTargetSync(SYNC_TARGET, germanTargetName & " Auftrag " & orderNo & ": Artikel " & articleNo & " nicht vorhanden, Position übersprungen.", True, True, , True)
+                        Continue For
+                    End If
+                    Dim newPosition As New MandatePosition()
+                    newPosition.BeginNestedEdit(newMandate, mustloadNewInstance:=False)
+                    newPosition.RootNameSpace = newMandate.RootNameSpace
+                    newPosition.article(False) = article
+                    newPosition.amount = Decimal.Parse(shopValue(row, "Menge"), Globalization.CultureInfo.InvariantCulture)
+                    newPosition.dropShipment = SystemOptionsManager.DefaultDropShipment
+                    newMandate.addPositionItem(newPosition)
+                Next
+                newMandate.recountPositions(False)
+
+                If newMandate.positions.Count > 0 AndAlso newMandate.Save > 0 Then
+                    importCount += 1
+                    archiveFiles(1, ds.DataSetName)
+                    LogManager.logToTargetSync(SYNC_TARGET, germanTargetName & " Auftrag " & orderNo & " mit " & newMandate.positions.Count & " Positionen gespeichert.")
+                Else
+                    LogManager.logToTargetSync(SYNC_TARGET, germanTargetName & " Auftrag " & orderNo & " hat keine Positionen, wird nicht angelegt.", True, True, , True)
+                    newMandate.CancelEdit(newMandate)
+                End If
+            Next
+
+            LogManager.logToTargetSync(SYNC_TARGET, importCount & " Aufträge wurden in Importdatenbank gespeichert.", True, True, , True)
+            Return importCount
+
+        Catch ex As Exception
+            LogManager.logToTargetSync(SYNC_TARGET, germanTargetName & " Auftrags-Verarbeitung fehlgeschlagen: " & ex.Message, True, True, , True)
+            LogManager.logError(ex, germanTargetName & " Auftrags-Verarbeitung fehlgeschlagen")
+        Finally
+            toggleDisableStuffDuringAutoProcessing(True)
+            LogManager.flushSyncLogToFolder(SYNC_TARGET)
+            If Not IsNothing(_waitScreen) Then _waitScreen.closeWaitScreen()
+            syncFinished(importCount > 0)
+        End Try
+        Return Nothing
     End Function
 
     ''' <summary>

@@ -5,9 +5,9 @@ Imports RBControl.ACLs
 Imports RBControl.DBs
 
 ''' <summary>
-''' The Bergmann shop: its data steps are BaseSync's generic shop steps; this class adds the
-''' product images, which come as archives from the server folder /images/ and are given to the
-''' articles whose number is the image file's name.
+''' The Bergmann shop: its data steps are BaseSync's generic shop steps, with the file names and
+''' article columns below; this class adds the product images, which come as archives from the
+''' server folder /images/ and are given to the articles whose number is the image file's name.
 ''' </summary>
 Public Class BergmannSync
 
@@ -18,6 +18,23 @@ Public Class BergmannSync
     Protected Overrides Property _transmissionPath As String = SystemOptionsManager.BergmannShopTransmissionPath
     Protected Overrides Property germanTargetName As String = "Bergmann"
     Protected Overrides Property aclResource As ACLResource.TagResource = ACLs.ACLResource.TagResource.BergmannSyncResource
+
+    Protected Overrides Property shopVendorID As Integer? = SystemOptionsManager.BergmannShopVendorID
+
+    Protected Overrides Property transferFilenames As New Dictionary(Of ShopFileType, String) From {
+        {ShopFileType.ArticleData, "artikel*.xml"},
+        {ShopFileType.OrdersIncoming, "auftrag*.xml"},
+        {ShopFileType.OrdersToSend, "bestellung*.xml"}
+    }
+
+    Protected Overrides Property shopColumnNames As New ShopColumnNames With {
+        .ShopArticleNo = "Artikelnummer",
+        .ShopArticleDescription1 = "Bezeichnung1",
+        .ShopArticleDescription2 = "Bezeichnung2",
+        .ShopArticleState = "Status",
+        .ShopShippingUnit = "VE",
+        .ShopMedicalSupply = "SSB"
+    }
 
     Public Event SyncFinishedDisplayMessages(success As Boolean)
 
@@ -97,7 +114,7 @@ Public Class BergmannSync
                 Dim articleNo = Path.GetFileNameWithoutExtension(imageFile)
                 If excessiveDebug Then LogManager.logDebug(germanTargetName & " Bild " & imageFile & " für Artikel " & articleNo)
 
-                For Each article In ObjectCreationManager.getListByFilter("articleNo = '" & articleNo.Replace("'", "''") & "'", GetType(Article), RootNameSpace).Cast(Of Article)
+                For Each article In ObjectCreationManager.getListByFilter("articleNo = @p0", GetType(Article), RootNameSpace, articleNo).Cast(Of Article)
                     If nonLockedOnly AndAlso article.isDeletedState Then
                         If excessiveDebug Then LogManager.logDebug("- " & article.translatedFullDocumentName & " ist gesperrt, übersprungen.")
                         Continue For

@@ -39,7 +39,7 @@ Module Seed
         For Each pair In options
             DataBaseManager.executeNonQuery("INSERT OR REPLACE INTO SysOpt (name, value) VALUES (@p0, @p1)", main, pair.Key, pair.Value)
         Next
-        DataBaseManager.executeNonQuery("INSERT INTO ACL (operation, resource) VALUES ('bearbeiten', 'hartmannsync'), ('OP_write', 'sync_edifact'), ('OP', 'RBCEdifactSync'), ('execute', 'BergmannSyncResource')", main)
+        DataBaseManager.executeNonQuery("INSERT INTO ACL (operation, resource) VALUES ('bearbeiten', 'hartmannsync'), ('OP_write', 'sync_edifact'), ('OP', 'RBCEdifactSync'), ('execute', 'BergmannSyncResource'), ('bearbeiten', 'BergmannSyncResource')", main)
         DataBaseManager.executeNonQuery("CREATE TABLE CustomerExtraField (customerID INTEGER PRIMARY KEY, LRCustomerNo TEXT)", main)
         DataBaseManager.executeNonQuery("INSERT INTO CustomerExtraField VALUES (10001, '98765'), (10002, '98766')", main)
 
@@ -68,6 +68,9 @@ Module Seed
         Using zip = ZipFile.Open(Path.Combine(folder, "ftp", "outgoing", "DE_ATOS_1001.zip"), ZipArchiveMode.Create)
             zip.CreateEntryFromFile(Path.Combine(samples, "DE_ATOS_1001.edi"), "DE_ATOS_1001.edi")
         End Using
+        For Each sample In {"artikel_1.xml", "auftrag_5001.xml"}
+            File.Copy(Path.Combine(samples, sample), Path.Combine(folder, "ftp", "download", sample))
+        Next
         Using zip = ZipFile.Open(Path.Combine(folder, "ftp", "images", "bilder.zip"), ZipArchiveMode.Create)
             zip.CreateEntryFromFile(Path.Combine(samples, "A100.png"), "A100.png")
         End Using

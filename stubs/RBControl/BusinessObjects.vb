@@ -47,6 +47,7 @@ Public Class Article
     Private _articleMed As ArticleMed
 
     Public Property articleID As Integer?
+    Public Property vendorID As Integer?
     Public Property articleNo As String
     Public Property description As String
     Public Property description2 As String

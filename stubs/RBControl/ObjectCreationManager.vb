@@ -11,10 +11,11 @@ Public Class ObjectCreationManager
     End Enum
 
     ''' <summary>
-    ''' The objects of the type whose rows fit the WHERE clause, as a List(Of type).
+    ''' The objects of the type whose rows fit the WHERE clause, as a List(Of type); values are
+    ''' the clause's parameters @p0, @p1, ...
     ''' </summary>
-    Public Shared Function getListByFilter(filter As String, type As Type, rootNameSpace As String) As IList
-        Return BaseClassData.loadList(type, rootNameSpace, "SELECT * FROM " & type.Name & " WHERE " & filter)
+    Public Shared Function getListByFilter(filter As String, type As Type, rootNameSpace As String, ParamArray values() As Object) As IList
+        Return BaseClassData.loadList(type, rootNameSpace, "SELECT * FROM " & type.Name & " WHERE " & filter, values)
     End Function
 
     ''' <summary>
