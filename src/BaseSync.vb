@@ -262,16 +262,24 @@ Public MustInherit Class BaseSync
             Return fetched.Count
 
         Catch ex As Exception
-            LogManager.logToTargetSync(SYNC_TARGET, "Datenübertragung fehlgeschlagen. " & ex.Message, True, True, , True)
-            LogManager.logError(ex, germanTargetName & ": Datenübertragung fehlgeschlagen.")
+            shopStepFailed(ex, germanTargetName & " Datenübertragung fehlgeschlagen")
         Finally
             ftpManager.disconnect()
-            LogManager.flushSyncLogToFolder(SYNC_TARGET)
-            If Not IsNothing(_waitScreen) Then _waitScreen.closeWaitScreen()
-            syncFinished(fetched.Count > 0)
+            shopStepEnded(fetched.Count > 0)
         End Try
         Return Nothing
     End Function
+
+    Private Sub shopStepFailed(ex As Exception, message As String)
+        LogManager.logToTargetSync(SYNC_TARGET, message & ": " & ex.Message, True, True, , True)
+        LogManager.logError(ex, message)
+    End Sub
+
+    Private Sub shopStepEnded(success As Boolean)
+        LogManager.flushSyncLogToFolder(SYNC_TARGET)
+        If Not IsNothing(_waitScreen) Then _waitScreen.closeWaitScreen()
+        syncFinished(success)
+    End Sub
 
     ''' <summary>
     ''' The value of the row's shop column, Nothing when the map or the file lacks the column.
@@ -320,14 +328,11 @@ Public MustInherit Class BaseSync
             Return True
 
         Catch ex As Exception
-            LogManager.logToTargetSync(SYNC_TARGET, germanTargetName & " Artikel-Verarbeitung fehlgeschlagen: " & ex.Message, True, True, , True)
-            LogManager.logError(ex, germanTargetName & " Artikel-Verarbeitung fehlgeschlagen")
+            shopStepFailed(ex, germanTargetName & " Artikel-Verarbeitung fehlgeschlagen")
             Return False
         Finally
             toggleDisableStuffDuringAutoProcessing(True)
-            LogManager.flushSyncLogToFolder(SYNC_TARGET)
-            If Not IsNothing(_waitScreen) Then _waitScreen.closeWaitScreen()
-            syncFinished(count > 0)
+            shopStepEnded(count > 0)
         End Try
     End Function
 
@@ -403,13 +408,10 @@ Public MustInherit Class BaseSync
             Return importCount
 
         Catch ex As Exception
-            LogManager.logToTargetSync(SYNC_TARGET, germanTargetName & " Auftrags-Verarbeitung fehlgeschlagen: " & ex.Message, True, True, , True)
-            LogManager.logError(ex, germanTargetName & " Auftrags-Verarbeitung fehlgeschlagen")
+            shopStepFailed(ex, germanTargetName & " Auftrags-Verarbeitung fehlgeschlagen")
         Finally
             toggleDisableStuffDuringAutoProcessing(True)
-            LogManager.flushSyncLogToFolder(SYNC_TARGET)
-            If Not IsNothing(_waitScreen) Then _waitScreen.closeWaitScreen()
-            syncFinished(importCount > 0)
+            shopStepEnded(importCount > 0)
         End Try
         Return Nothing
     End Function

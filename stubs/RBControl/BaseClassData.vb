@@ -72,6 +72,14 @@ Public MustInherit Class BaseClassData
         Return ID.Value
     End Function
 
+    ''' <summary>
+    ''' The part of this object stored in T's table under column = id, or a new one.
+    ''' </summary>
+    Protected Function loadPart(Of T As {BaseClassData, New})(column As String, id As Integer?) As T
+        Dim part = If(id.HasValue, ObjectCreationManager.getListByFilter(column & " = @p0", GetType(T), RootNameSpace, id.Value).Cast(Of T).FirstOrDefault(), Nothing)
+        Return If(part, New T())
+    End Function
+
     Public Shared Function SaveObjects(objects As List(Of BaseClassData)) As Boolean
         Return objects.All(Function(o) o.Save() > 0)
     End Function

@@ -71,10 +71,7 @@ Public Class Article
 
     Public ReadOnly Property articleMed As ArticleMed
         Get
-            If IsNothing(_articleMed) Then
-                _articleMed = If(articleID.HasValue, ObjectCreationManager.getListByFilter("articleID = " & articleID.Value, GetType(ArticleMed), RootNameSpace).Cast(Of ArticleMed).FirstOrDefault(), Nothing)
-                If IsNothing(_articleMed) Then _articleMed = New ArticleMed()
-            End If
+            If IsNothing(_articleMed) Then _articleMed = loadPart(Of ArticleMed)("articleID", articleID)
             Return _articleMed
         End Get
     End Property
@@ -222,10 +219,7 @@ Public Class MandatePosition
 
     Public ReadOnly Property mandatePositionMed As MandatePositionMed
         Get
-            If IsNothing(_mandatePositionMed) Then
-                _mandatePositionMed = If(mandatePositionID.HasValue, ObjectCreationManager.getListByFilter("mandatePositionID = " & mandatePositionID.Value, GetType(MandatePositionMed), RootNameSpace).Cast(Of MandatePositionMed).FirstOrDefault(), Nothing)
-                If IsNothing(_mandatePositionMed) Then _mandatePositionMed = New MandatePositionMed()
-            End If
+            If IsNothing(_mandatePositionMed) Then _mandatePositionMed = loadPart(Of MandatePositionMed)("mandatePositionID", mandatePositionID)
             Return _mandatePositionMed
         End Get
     End Property
