@@ -73,12 +73,28 @@ Public MustInherit Class BaseClassData
     End Function
 
     ''' <summary>
+    ''' The parts of this object: the rows of T's table whose column is id, in the order given.
+    ''' </summary>
+    Protected Function loadParts(Of T As BaseClassData)(column As String, id As Integer?, Optional orderBy As String = Nothing) As List(Of T)
+        If Not id.HasValue Then Return New List(Of T)
+        Return ObjectCreationManager.getListByFilter(column & " = @p0" & If(IsNothing(orderBy), "", " ORDER BY " & orderBy), GetType(T), RootNameSpace, id.Value).Cast(Of T).ToList()
+    End Function
+
+    ''' <summary>
     ''' The part of this object stored in T's table under column = id, or a new one.
     ''' </summary>
     Protected Function loadPart(Of T As {BaseClassData, New})(column As String, id As Integer?) As T
-        Dim part = If(id.HasValue, ObjectCreationManager.getListByFilter(column & " = @p0", GetType(T), RootNameSpace, id.Value).Cast(Of T).FirstOrDefault(), Nothing)
-        Return If(part, New T())
+        Return If(loadParts(Of T)(column, id).FirstOrDefault(), New T())
     End Function
+
+    ''' <summary>
+    ''' Saves a part of this object under this object's ID in its column, in this object's database.
+    ''' </summary>
+    Protected Sub savePart(part As BaseClassData, column As String)
+        part.GetType().GetProperty(column, BindingFlags.Public Or BindingFlags.Instance Or BindingFlags.IgnoreCase).SetValue(part, ID)
+        part.RootNameSpace = RootNameSpace
+        part.Save()
+    End Sub
 
     Public Shared Function SaveObjects(objects As List(Of BaseClassData)) As Boolean
         Return objects.All(Function(o) o.Save() > 0)

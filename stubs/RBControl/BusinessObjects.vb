@@ -84,9 +84,7 @@ Public Class Article
 
     Public Overrides Function Save() As Integer
         MyBase.Save()
-        articleMed.articleID = articleID
-        articleMed.RootNameSpace = RootNameSpace
-        articleMed.Save()
+        savePart(articleMed, "articleID")
         Return articleID.Value
     End Function
 
@@ -116,7 +114,7 @@ Public Class Mandate
     Public ReadOnly Property mandatePositions As List(Of MandatePosition)
         Get
             If IsNothing(_mandatePositions) Then
-                _mandatePositions = If(mandateID.HasValue, ObjectCreationManager.getListByFilter("mandateID = " & mandateID.Value & " ORDER BY position", GetType(MandatePosition), RootNameSpace).Cast(Of MandatePosition).ToList(), New List(Of MandatePosition))
+                _mandatePositions = loadParts(Of MandatePosition)("mandateID", mandateID, "position")
                 _mandatePositions.ForEach(Sub(p) p.mandate = Me)
             End If
             Return _mandatePositions
@@ -146,11 +144,7 @@ Public Class Mandate
 
     Public Overrides Function Save() As Integer
         MyBase.Save()
-        For Each position In mandatePositions
-            position.mandateID = mandateID
-            position.RootNameSpace = RootNameSpace
-            position.Save()
-        Next
+        mandatePositions.ForEach(Sub(p) savePart(p, "mandateID"))
         Return mandateID.Value
     End Function
 
@@ -227,9 +221,7 @@ Public Class MandatePosition
     Public Overrides Function Save() As Integer
         If Not IsNothing(dropShipmentOutgoingStockRotation) Then dropShipmentOutgoingStockRotationID = dropShipmentOutgoingStockRotation.Save()
         MyBase.Save()
-        mandatePositionMed.mandatePositionID = mandatePositionID
-        mandatePositionMed.RootNameSpace = RootNameSpace
-        mandatePositionMed.Save()
+        savePart(mandatePositionMed, "mandatePositionID")
         Return mandatePositionID.Value
     End Function
 

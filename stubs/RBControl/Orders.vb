@@ -34,15 +34,10 @@ Public Class Orders
 
     Public ReadOnly Property ordersPositions As List(Of OrdersPosition)
         Get
-            If IsNothing(_ordersPositions) Then _ordersPositions = loadPositions()
+            If IsNothing(_ordersPositions) Then _ordersPositions = loadParts(Of OrdersPosition)("ordersID", ordersID, "position")
             Return _ordersPositions
         End Get
     End Property
-
-    Private Function loadPositions() As List(Of OrdersPosition)
-        If Not ordersID.HasValue Then Return New List(Of OrdersPosition)
-        Return ObjectCreationManager.getListByFilter("ordersID = " & ordersID.Value & " ORDER BY position", GetType(OrdersPosition), RootNameSpace).Cast(Of OrdersPosition).ToList()
-    End Function
 
     ''' <summary>
     ''' True when the database holds positions of the order that the loaded list lacks.
@@ -50,7 +45,7 @@ Public Class Orders
     Public ReadOnly Property isMissingPositionsFromDatabase As Boolean
         Get
             Dim loaded = ordersPositions.Select(Function(p) p.ordersPositionID)
-            Return loadPositions().Any(Function(p) Not loaded.Contains(p.ordersPositionID))
+            Return loadParts(Of OrdersPosition)("ordersID", ordersID).Any(Function(p) Not loaded.Contains(p.ordersPositionID))
         End Get
     End Property
 
@@ -94,11 +89,7 @@ Public Class Orders
     Public Overrides Function Save() As Integer
         modifyTime = Now
         MyBase.Save()
-        For Each position In ordersPositions
-            position.ordersID = ordersID
-            position.RootNameSpace = RootNameSpace
-            position.Save()
-        Next
+        ordersPositions.ForEach(Sub(p) savePart(p, "ordersID"))
         Dim complete = ordersPositions.Count > 0 AndAlso ordersPositions.All(Function(p) p.deliveryComplete OrElse p.cancellation)
         If complete <> deliveryComplete Then
             deliveryComplete = complete
@@ -159,8 +150,7 @@ Public Class OrdersPosition
     ''' </summary>
     Public ReadOnly Property mandatePositionList As List(Of MandatePosition)
         Get
-            If Not ordersPositionID.HasValue Then Return New List(Of MandatePosition)
-            Return ObjectCreationManager.getListByFilter("ordersPositionID = " & ordersPositionID.Value, GetType(MandatePosition), RootNameSpace).Cast(Of MandatePosition).ToList()
+            Return loadParts(Of MandatePosition)("ordersPositionID", ordersPositionID)
         End Get
     End Property
 
