@@ -262,20 +262,24 @@ Public MustInherit Class BaseSync
             Return fetched.Count
 
         Catch ex As Exception
-            shopStepFailed(ex, germanTargetName & " Datenübertragung fehlgeschlagen")
+            stepFailed(ex, germanTargetName & " Datenübertragung fehlgeschlagen")
         Finally
             ftpManager.disconnect()
-            shopStepEnded(fetched.Count > 0)
+            stepEnded(fetched.Count > 0)
         End Try
         Return Nothing
     End Function
 
-    Private Sub shopStepFailed(ex As Exception, message As String)
+    ''' <summary>
+    ''' The end of a step: a failure goes to the target's messages and the error log; at every end
+    ''' the log is flushed, the wait screen closed and the finish reported.
+    ''' </summary>
+    Protected Sub stepFailed(ex As Exception, message As String)
         LogManager.logToTargetSync(SYNC_TARGET, message & ": " & ex.Message, True, True, , True)
         LogManager.logError(ex, message)
     End Sub
 
-    Private Sub shopStepEnded(success As Boolean)
+    Protected Sub stepEnded(success As Boolean)
         LogManager.flushSyncLogToFolder(SYNC_TARGET)
         If Not IsNothing(_waitScreen) Then _waitScreen.closeWaitScreen()
         syncFinished(success)
@@ -315,7 +319,8 @@ Public MustInherit Class BaseSync
                     article.description = shopValue(row, shopColumnNames.ShopArticleDescription1)
                     article.description2 = shopValue(row, shopColumnNames.ShopArticleDescription2)
                     article.isDeletedState = "gesperrt".Equals(shopValue(row, shopColumnNames.ShopArticleState), StringComparison.OrdinalIgnoreCase)
-                    If Not String.IsNullOrEmpty(shopValue(row, shopColumnNames.ShopShippingUnit)) Then article.articleMed.shippingUnit = Decimal.Parse(shopValue(row, shopColumnNames.ShopShippingUnit), Globalization.CultureInfo.InvariantCulture)
+                    Dim shippingUnit = shopValue(row, shopColumnNames.ShopShippingUnit)
+                    If Not String.IsNullOrEmpty(shippingUnit) Then article.articleMed.shippingUnit = Decimal.Parse(shippingUnit, Globalization.CultureInfo.InvariantCulture)
                     article.articleMed.medicalSupply = shopValue(row, shopColumnNames.ShopMedicalSupply) = "1"
                     LogManager.logToTargetSync(SYNC_TARGET, If(article.articleID.HasValue, "- aktualisiert: ", "- neu: ") & articleNo)
                     article.Save()
@@ -328,11 +333,11 @@ Public MustInherit Class BaseSync
             Return True
 
         Catch ex As Exception
-            shopStepFailed(ex, germanTargetName & " Artikel-Verarbeitung fehlgeschlagen")
+            stepFailed(ex, germanTargetName & " Artikel-Verarbeitung fehlgeschlagen")
             Return False
         Finally
             toggleDisableStuffDuringAutoProcessing(True)
-            shopStepEnded(count > 0)
+            stepEnded(count > 0)
         End Try
     End Function
 
@@ -408,10 +413,10 @@ Public MustInherit Class BaseSync
             Return importCount
 
         Catch ex As Exception
-            shopStepFailed(ex, germanTargetName & " Auftrags-Verarbeitung fehlgeschlagen")
+            stepFailed(ex, germanTargetName & " Auftrags-Verarbeitung fehlgeschlagen")
         Finally
             toggleDisableStuffDuringAutoProcessing(True)
-            shopStepEnded(importCount > 0)
+            stepEnded(importCount > 0)
         End Try
         Return Nothing
     End Function

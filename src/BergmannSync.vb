@@ -86,14 +86,11 @@ Public Class BergmannSync
             Return extracted > 0
 
         Catch ex As Exception
-            LogManager.logBergmannSync("Artikelbilder abrufen fehlgeschlagen. " & ex.Message, True, True, , True)
-            LogManager.logError(ex, "Artikelbilder abrufen fehlgeschlagen.")
+            stepFailed(ex, germanTargetName & " Artikelbilder abrufen fehlgeschlagen")
             Return False
         Finally
             ftpManager.disconnect()
-            LogManager.flushSyncLogToFolder(SYNC_TARGET)
-            If Not IsNothing(_waitScreen) Then _waitScreen.closeWaitScreen()
-            syncFinished(extracted > 0)
+            stepEnded(extracted > 0)
         End Try
     End Function
 
@@ -138,12 +135,10 @@ Public Class BergmannSync
             Return processed
 
         Catch ex As Exception
-            LogManager.logBergmannSync("Artikelbilder verarbeiten fehlgeschlagen. " & ex.Message, True, True, , True)
-            LogManager.logError(ex, "Artikelbilder verarbeiten fehlgeschlagen.")
+            stepFailed(ex, germanTargetName & " Artikelbilder verarbeiten fehlgeschlagen")
             Return processed - toSave.Count
         Finally
-            LogManager.flushSyncLogToFolder(SYNC_TARGET)
-            syncFinished(processed > 0)
+            stepEnded(processed > 0)
         End Try
     End Function
 
