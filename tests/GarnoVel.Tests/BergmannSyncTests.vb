@@ -109,10 +109,6 @@ Public Class BergmannSyncTests
             "<Position><Artikelnummer>A200</Artikelnummer><Menge>2</Menge></Position></Bestellung>")
     End Sub
 
-    Private Function mandates() As List(Of Mandate)
-        Return ObjectCreationManager.getListByFilter("1 = 1", GetType(Mandate), Configs.ExternalHubConfig.RootNameSpace).Cast(Of Mandate).ToList()
-    End Function
-
     <Fact>
     Public Sub ProcessOrders_MakesEachOrderFileOneMandate()
         Call New Customer With {.customerID = 10001}.Save()

@@ -31,10 +31,6 @@ Public Class HartmannSyncTests
         Return New HartmannSync().startProcess(BaseSync.BackgroundThreadType.Bestellungen_Verarbeiten)
     End Function
 
-    Private Function mandates() As List(Of Mandate)
-        Return ObjectCreationManager.getListByFilter("1 = 1", GetType(Mandate), Configs.ExternalHubConfig.RootNameSpace).Cast(Of Mandate).ToList()
-    End Function
-
     <Fact>
     Public Sub Import_MakesEachOrderFileOneMandateAndArchivesIt()
         writeOrder("200000001", "10001", "10002", "A100", "A100")

@@ -33,4 +33,11 @@ Public Module TestData
         Return article
     End Function
 
+    ''' <summary>
+    ''' The mandates imported into the ExternalHub database.
+    ''' </summary>
+    Public Function mandates() As List(Of Mandate)
+        Return ObjectCreationManager.getListByFilter("1 = 1", GetType(Mandate), Configs.ExternalHubConfig.RootNameSpace).Cast(Of Mandate).ToList()
+    End Function
+
 End Module
