@@ -72,7 +72,7 @@ Public Class EdifactSync
                 Dim dt As New DataTable With {.TableName = "auftrag"}
                 dt.Columns.Add("kundenbestellnr", GetType(String))
                 dt.Columns.Add("lieferkunde", GetType(String))
-                dt.Columns.Add("spediteur_text", GetType(String))
+                dt.Columns.Add("spediteur_txt", GetType(String))
                 dt.Columns.Add("paketnr", GetType(String))
                 Me._dsDeliveredOrdersAndPos.Tables.Add(dt)
                 Dim ds As New DataTable With {.TableName = "position"}
@@ -86,6 +86,9 @@ Public Class EdifactSync
                 ds.Columns.Add("seriennummern", GetType(String))
                 ds.Columns.Add("charge", GetType(String))
                 ds.Columns.Add("date_expiration", GetType(String))
+                ds.Columns.Add("menge_storniert", GetType(String))
+                ds.Columns.Add("teillieferung", GetType(String))
+                ds.Columns.Add("lieferscheinnr", GetType(String))
                 Me._dsDeliveredOrdersAndPos.Tables.Add(ds)
             End If
             Return _dsDeliveredOrdersAndPos
@@ -346,6 +349,7 @@ Public Class EdifactSync
                 logEdifactSync("Ein Fehler ist während der Verarbeitung der Rückübertragungsdatei aufgetreten.", True, True,, True)
                 Return False
             End If
+            Return True
 
         Catch ex As Exception
             logError(ex, "Fehlgeschlagen: Automatische Rückverarbeitung fehlgeschlagen.")
@@ -716,6 +720,7 @@ Public Class EdifactSync
             Dim lastPosData As New PositionData With {.index = 1}
             Dim currentLineText As String = ""
             Dim iLineNr As Integer = 0
+            Dim sLieferkunde As String = ""
 
 
             For Each vardatei In edifactLinesLieferString
@@ -751,8 +756,8 @@ Public Class EdifactSync
                                 ' stored back as a string in that culture's date format.
                                 lastPosData.var_DTM_Lieferdatum = CDate(Right(lastPosData.var_DTM_Lieferdatum, 2) & "." & Mid(lastPosData.var_DTM_Lieferdatum, 5, 2) & "." & Left(lastPosData.var_DTM_Lieferdatum, 4))
                             ElseIf Left(zeilen_verb, 3) = "137" Then
-                                ' DTM 137 and 136 and the NAD parties are split only for the debug
-                                ' log; the results are not stored.
+                                ' DTM 137 and 136 and the NAD parties BY and SU are split only for
+                                ' the debug log; the delivery party DP is kept for the order row.
                                 Me.split_text(zeilen_verb, "137:", ":")
                             ElseIf Left(zeilen_verb, 3) = "136" Then
                                 Me.split_text(zeilen_verb, "136:", ":")
@@ -782,7 +787,7 @@ Public Class EdifactSync
                             If Left(zeilen_verb, 2) = "BY" Then
                                 Me.split_text(zeilen_verb, "BY+", ":")
                             ElseIf Left(zeilen_verb, 2) = "DP" Then
-                                Me.split_text(zeilen_verb, "DP+", "::")
+                                sLieferkunde = Me.split_text(zeilen_verb, "DP+", "::")
                             ElseIf Left(zeilen_verb, 2) = "SU" Then
                                 Me.split_text(zeilen_verb, "SU+", ":")
                             End If
@@ -793,17 +798,16 @@ Public Class EdifactSync
                             ' empty number, because split_text needs the end marker to be present.
                             Dim iNewPosNo As String = Trim(Me.split_text(zeilen_verb, "", "+"))
                             ' A different LIN number closes the current position. It is written to
-                            ' the dataset, and a fresh PositionData is started that holds only the
-                            ' next index. Segments read before this LIN therefore belong only to
-                            ' the closed position.
+                            ' the dataset, and a fresh PositionData is started that holds the next
+                            ' index and the delivery note number and date. Other segments read
+                            ' before this LIN belong only to the closed position.
                             If Not String.IsNullOrEmpty(lastPosData.var_LIN_PosNr) AndAlso Not Object.Equals(lastPosData.var_LIN_PosNr, iNewPosNo) Then
                                 If Not movePositionToDataset(lastPosData, dsDeliveredOrdersAndPos, currentLineText) Then
                                     logError(Nothing, currentLineText & "Position konnte nicht gespeichert werden, vermutlich fehlen Daten: " & lastPosData.var_LIN_PosNr)
                                 End If
 
-                                Dim newIndex = lastPosData.index
                                 logDebug("Creating new position objet for " & iNewPosNo)
-                                lastPosData = New PositionData() With {.index = newIndex + 1}
+                                lastPosData = lastPosData.getNewPositionObject()
                             End If
                             logDebug("Setting position no. to " & iNewPosNo)
                             lastPosData.var_LIN_PosNr = iNewPosNo
@@ -859,16 +863,18 @@ Public Class EdifactSync
 
                 checkIsPositionDataValid(lastPosData, True)
 
-                ' The order row gets only kundenbestellnr and an empty lieferkunde; the other
-                ' columns of "auftrag" stay DBNull. Replace doubles apostrophes for the string
-                ' literal in the DataTable Select filter.
+                ' The order row gets kundenbestellnr and the delivery party of the NAD+DP
+                ' segment as lieferkunde; no segment fills spediteur_txt and paketnr. Replace
+                ' doubles apostrophes for the string literal in the DataTable Select filter.
                 If String.IsNullOrEmpty(lastPosData.var_RFF_ON_AuftrNr) Then
                     logDebug(currentLineText & " NOCH keine Auftragsnr. gefunden." & "Lieferschein-Zeile: " & zeilen_verb)
                 ElseIf Not dsDeliveredOrdersAndPos.Tables("auftrag").Select("kundenbestellnr = '" & lastPosData.var_RFF_ON_AuftrNr.Replace("'", "''") & "'").Any Then
                     Dim currentRow = dsDeliveredOrdersAndPos.Tables("auftrag").NewRow()
                     logDebug("[" & lastPosData.var_RFF_ON_AuftrNr & "] Adding mandate row")
                     currentRow.Item("kundenbestellnr") = lastPosData.var_RFF_ON_AuftrNr
-                    currentRow.Item("lieferkunde") = ""
+                    currentRow.Item("lieferkunde") = sLieferkunde
+                    currentRow.Item("spediteur_txt") = ""
+                    currentRow.Item("paketnr") = ""
                     dsDeliveredOrdersAndPos.Tables("auftrag").Rows.Add(currentRow)
                 End If
 
@@ -876,8 +882,7 @@ Public Class EdifactSync
                 ' incomplete one is written only when a different LIN number follows.
                 If checkIsPositionDataValid(lastPosData, True) Then
                     movePositionToDataset(lastPosData, dsDeliveredOrdersAndPos, currentLineText)
-                    Dim newIndex = lastPosData.index
-                    lastPosData = New PositionData() With {.index = newIndex + 1}
+                    lastPosData = lastPosData.getNewPositionObject()
                 End If
 
             Next vardatei
@@ -957,8 +962,9 @@ Public Class EdifactSync
         End If
 
         ' A row is written only with an order number, a numeric LIN number and a numeric
-        ' reference. seriennummern, charge and date_expiration are not filled here. Returns True
-        ' only when a row was added.
+        ' reference. seriennummern is not filled here; no segment gives a cancelled amount, a
+        ' partial delivery number, a charge or an expiration date. Returns True only when a row
+        ' was added.
         If String.IsNullOrEmpty(posData.var_RFF_ON_AuftrNr) Then
             logDebug(zPrefix & " Cannot add posrow because auftrag no. is missing.", True)
         ElseIf String.IsNullOrEmpty(posData.var_LIN_PosNr) Then
@@ -978,6 +984,11 @@ Public Class EdifactSync
             currentPosRow.Item("auftragsmenge") = posData.var_QTY_BestM
             currentPosRow.Item("menge_geliefert") = posData.var_QTY_GeLMenge
             currentPosRow.Item("lieferscheindatum") = posData.var_DTM_Lieferdatum
+            currentPosRow.Item("lieferscheinnr") = posData.var_BGM_LSNr
+            currentPosRow.Item("menge_storniert") = "0"
+            currentPosRow.Item("teillieferung") = ""
+            currentPosRow.Item("charge") = ""
+            currentPosRow.Item("date_expiration") = ""
             ds.Tables("position").Rows.Add(currentPosRow)
             Return True
         End If
@@ -1355,7 +1366,7 @@ gotOrderPosition:
                                     logEdifactSync(iOrder.translatedDocumentName & " Position " & op.position & ": " & germanTargetName & " Auftragsmenge wurde als " & drPos("auftragsmenge") & " angegeben, laut Bestellposition ist die Menge jedoch " & op.amount & "(Stückzahl " & op.quantity & ") - Position kann nicht zugebucht werden. " & Environment.NewLine & positionString, True, True,, True)
 
                                 ElseIf delivered_amountPackagingCount + op.deliveredAmount > op.amount Then
-                                    logDebug(iOrder.translatedDocumentName & " Position " & op.position & ": aufrueck.deliveredamount (" & delivered_amountPackagingCount & ") + position.deliveredAmount (" & op.deliveredAmount & " would be > position.amount (" & op.amount & ") (Abgabeeinheit: " & op.article.articleMed.shippingUnit & ", menge_bestellt: " & drPos("menge_bestellt") & ")")
+                                    logDebug(iOrder.translatedDocumentName & " Position " & op.position & ": aufrueck.deliveredamount (" & delivered_amountPackagingCount & ") + position.deliveredAmount (" & op.deliveredAmount & " would be > position.amount (" & op.amount & ") (Abgabeeinheit: " & op.article.articleMed.shippingUnit & ", menge_bestellt: " & drPos("auftragsmenge") & ")")
                                     logEdifactSync(iOrder.translatedDocumentName & " Position " & op.position & ": Die gelieferte Menge " & delivered_amountPackagingCount & " in aufrueck.xml + die bereits gelieferte Menge " & Math.Round(op.deliveredAmount, 1) & " der Position übersteigt die bestellte Menge " & Math.Round(op.amount, 1) & " ( Abgabeeinheit " & Math.Round(op.article.articleMed.shippingUnit.Value, 1) & "), Zubuchen der Position wurde übersprungen. " & positionString, True, True,, True)
                                 Else
 
@@ -1697,7 +1708,7 @@ gotOrderPosition:
             newPos.index = index + 1
             newPos.var_BGM_LSNr = var_BGM_LSNr
             newPos.var_DTM_Lieferdatum = var_DTM_Lieferdatum
-
+            Return newPos
         End Function
 
         ''' <summary>
