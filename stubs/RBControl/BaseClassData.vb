@@ -46,8 +46,12 @@ Public MustInherit Class BaseClassData
         editedByObject = editedBy
     End Sub
 
+    ''' <summary>
+    ''' Edits the object as a part of editedBy, which is then modified.
+    ''' </summary>
     Public Sub BeginNestedEdit(editedBy As BaseClassData, Optional mustloadNewInstance As Boolean = False, Optional pushChangesOnTopLevel As Boolean = False, Optional loadPositions As Boolean = False)
         BeginEdit(editedBy)
+        If editedBy IsNot Me Then editedBy.isModified = True
     End Sub
 
     Public Sub CancelEdit(editedBy As BaseClassData)

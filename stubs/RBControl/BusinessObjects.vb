@@ -142,9 +142,13 @@ Public Class Mandate
         If markModified Then isModified = True
     End Sub
 
+    ''' <summary>
+    ''' Saves the mandate with its new positions and those in edit; a position loaded and left as
+    ''' it was is not written, so that it does not overwrite another instance of it that was edited.
+    ''' </summary>
     Public Overrides Function Save() As Integer
         MyBase.Save()
-        mandatePositions.ForEach(Sub(p) savePart(p, "mandateID"))
+        mandatePositions.Where(Function(p) p.editMode OrElse Not p.mandatePositionID.HasValue).ToList().ForEach(Sub(p) savePart(p, "mandateID"))
         Return mandateID.Value
     End Function
 
