@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Reflection
 Imports System.Threading
+Imports System.Windows.Threading
 Imports RBControl
 Imports RBControl.ACLs
 Imports RBControl.Configs
@@ -85,11 +86,12 @@ Public MustInherit Class BaseSync
     End Property
 
     ''' <summary>
-    ''' The target's local folder, ending with a separator; "" while _transmissionPath is not set.
+    ''' The target's local folder, ending with a separator; Nothing while _transmissionPath is not
+    ''' set.
     ''' </summary>
     Public ReadOnly Property localSyncPath As String
         Get
-            If String.IsNullOrEmpty(_transmissionPath) Then Return ""
+            If String.IsNullOrEmpty(_transmissionPath) Then Return Nothing
             Return Path.GetFullPath(_transmissionPath).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
         End Get
     End Property
@@ -115,20 +117,31 @@ Public MustInherit Class BaseSync
 
     ''' <summary>
     ''' Runs the step of the type on a background thread and returns once it ends: True when the
-    ''' step returned True or a number, False when it returned False or Nothing or failed.
+    ''' step returned True or a number, False when it returned False or Nothing or failed. A
+    ''' calling thread with a dispatcher (a tab's UI thread) keeps it running while it waits, since
+    ''' the step reports to the tab through that dispatcher.
     ''' </summary>
     Public Function startProcess(threadType As BackgroundThreadType) As Boolean
         Dim result As Object = Nothing
+        Dim callerDispatcher = Dispatcher.FromThread(Thread.CurrentThread)
+        Dim frame As DispatcherFrame = Nothing
+        If Not IsNothing(callerDispatcher) Then frame = New DispatcherFrame()
         currentBackgroundThread = New Thread(
             Sub()
                 Try
                     result = runStep(threadType)
                 Catch ex As Exception
                     LogManager.logError(ex, germanTargetName & ": " & threadType.ToString() & " fehlgeschlagen.")
+                Finally
+                    If Not IsNothing(frame) Then callerDispatcher.BeginInvoke(New Action(Sub() frame.Continue = False))
                 End Try
             End Sub) With {.IsBackground = True, .Name = germanTargetName & " " & threadType.ToString()}
         currentBackgroundThread.Start()
-        currentBackgroundThread.Join()
+        If IsNothing(frame) Then
+            currentBackgroundThread.Join()
+        Else
+            Dispatcher.PushFrame(frame)
+        End If
         Return Not IsNothing(result) AndAlso (Not TypeOf result Is Boolean OrElse CBool(result))
     End Function
 
