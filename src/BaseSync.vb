@@ -359,7 +359,7 @@ Public MustInherit Class BaseSync
     ''' Kundennummer, Lieferkundennummer) and a table Position (the article number column of
     ''' shopColumnNames, Menge), becomes one Mandate in the ExternalHub database, as HartmannSync
     ''' does for its own format. An order imported before is skipped, an unknown customer leaves
-    ''' the file, an unknown article drops the position. Returns the number saved, Nothing on
+    ''' the file, an unknown article, or one locked without a successor, drops the position. Returns the number saved, Nothing on
     ''' failure.
     ''' </summary>
     Protected Overridable Function importCustomShopMandatesToExternalHubDB() As Integer?
@@ -397,7 +397,7 @@ Public MustInherit Class BaseSync
 
                 For Each row As DataRow In ds.Tables("Position").Rows
                     Dim articleNo = shopValue(row, shopColumnNames.ShopArticleNo)
-                    Dim article = ObjectCreationManager.getListByFilter("articleNo = @p0", GetType(Article), DranolorNGConfig.RootNameSpace, articleNo).Cast(Of Article).FirstOrDefault()
+                    Dim article = ObjectCreationManager.getListByFilter("articleNo = @p0", GetType(Article), DranolorNGConfig.RootNameSpace, articleNo).Cast(Of Article).FirstOrDefault(Function(a) Not a.isDeletedState OrElse Not IsNothing(a.successorArticle))
                     If IsNothing(article) Then
                         LogManager.logToTargetSync(SYNC_TARGET, germanTargetName & " Auftrag " & orderNo & ": Artikel " & articleNo & " nicht vorhanden, Position übersprungen.", True, True, , True)
                         Continue For

@@ -106,7 +106,7 @@ Public Class BergmannSyncTests
         File.WriteAllText(download($"auftrag_{orderNo}.xml"),
             $"<Bestellung><Kopf><Bestellnummer>{orderNo}</Bestellnummer><Kundennummer>10001</Kundennummer><Lieferkundennummer>10002</Lieferkundennummer></Kopf>" &
             "<Position><Artikelnummer>A100</Artikelnummer><Menge>3</Menge></Position><Position><Artikelnummer>XX</Artikelnummer><Menge>1</Menge></Position>" &
-            "<Position><Artikelnummer>A200</Artikelnummer><Menge>2</Menge></Position></Bestellung>")
+            "<Position><Artikelnummer>B300</Artikelnummer><Menge>6</Menge></Position><Position><Artikelnummer>A200</Artikelnummer><Menge>2</Menge></Position></Bestellung>")
     End Sub
 
     <Fact>
@@ -115,6 +115,7 @@ Public Class BergmannSyncTests
         Call New Customer With {.customerID = 10002}.Save()
         newArticle("A100")
         newArticle("A200")
+        newArticle("B300", isDeletedState:=True)
         writeOrder("5001")
 
         Assert.True(New BergmannSync().startProcess(BaseSync.BackgroundThreadType.Bestellungen_Verarbeiten))
@@ -124,6 +125,7 @@ Public Class BergmannSyncTests
         Assert.Equal(10002, mandate.deliveryCustomerID)
         Assert.Equal({"A100", "A200"}, mandate.mandatePositions.Select(Function(p) p.articleProp.articleNo))
         Assert.Equal({3D, 2D}, mandate.mandatePositions.Select(Function(p) p.amount))
+        Assert.Contains("Artikel B300 nicht vorhanden, Position übersprungen", LogManager.getTargetSyncCollectedMessages(LogManager.SyncTarget.Bergmann))
         Assert.False(File.Exists(download("auftrag_5001.xml")))
     End Sub
 
