@@ -349,7 +349,7 @@ Public MustInherit Class BaseSync
             stepFailed(ex, germanTargetName & " Artikel-Verarbeitung fehlgeschlagen")
             Return False
         Finally
-            toggleDisableStuffDuringAutoProcessing(True)
+            toggleDisableStuffDuringAutoProcessing(False)
             stepEnded(count > 0)
         End Try
     End Function
@@ -428,7 +428,7 @@ Public MustInherit Class BaseSync
         Catch ex As Exception
             stepFailed(ex, germanTargetName & " Auftrags-Verarbeitung fehlgeschlagen")
         Finally
-            toggleDisableStuffDuringAutoProcessing(True)
+            toggleDisableStuffDuringAutoProcessing(False)
             stepEnded(importCount > 0)
         End Try
         Return Nothing

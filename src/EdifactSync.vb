@@ -174,6 +174,7 @@ Public Class EdifactSync
     ''' in the download folder, or Nothing on abort or error.
     ''' </summary>
     Protected Overrides Function downloadFiles(fileType As ShopFileType) As Integer?
+        Dim transferSucceeded As Boolean = False
         Try
             If Not IsGranted(ACLOperation.ACLOperationType.OP_write, aclResource.ToString, RootNameSpace) Then
                 Throw New UnauthorizedAccessException($"Schreibzugriff (Bearbeiten) auf {germanTargetName} Sync verweigert.")
@@ -311,6 +312,7 @@ Public Class EdifactSync
                 Throw New Exception("Datenimport nicht möglich - Keine Dateien empfangen.")
             End If
 
+            transferSucceeded = True
             Return allDownloadableFileNames.Count
 
         Catch ex As Exception
@@ -327,7 +329,7 @@ Public Class EdifactSync
 
             If (Not isNightlyAutoSyncRunning) Then
                 ' The message event is raised only for interactive runs.
-                RaiseEvent SyncFinishedDisplayMessages(True)
+                RaiseEvent SyncFinishedDisplayMessages(transferSucceeded)
             End If
         End Try
         Return Nothing
@@ -470,11 +472,6 @@ Public Class EdifactSync
         ' reference must match UNT's. The identifiers are written as literals here, not read from
         ' senderGLN and recipientGLN.
         Print(fhOutput, EdifactKeywords.UNB.ToString & "+UNOA:3+10724312:14+4021447000008:14+" & Format(DateTime.Now, "yyMMdd") & ":" & Format(DateTime.Now, "HHmm") & "+471+++++EANCOM'")
-        ' The counter is set only here, once per file, so later messages in the same file keep
-        ' counting from the previous message's total. Example: a first order with header text, a
-        ' customer number and two positions without a supplier article number reaches UNT with 2 +
-        ' 1 + 1 + 8 + 3 + 3 - 1 = 17.
-        varSegmente = 2
     End Sub
 
     Private Sub KonvertBestellungKopf(iOrder As Orders)
@@ -490,6 +487,10 @@ Public Class EdifactSync
 
         varKopfText = Left(sanitizeForEdifact(varKopfText), 70)
 
+        ' UNT counts the segments of each message from UNH to UNT, so the count starts anew here
+        ' with UNS and UNT. Example: an order with header text, a customer number and two
+        ' positions without a supplier article number reaches UNT with 2 + 1 + 1 + 8 + 5 + 5 = 22.
+        varSegmente = 2
         Print(fhOutput, EdifactKeywords.UNH.ToString & "+471+ORDERS:D:96A:UN:EAN008'")
         Print(fhOutput, EdifactKeywords.BGM.ToString & "+220+" & iOrder.ordersID & "+9'")
         Print(fhOutput, EdifactKeywords.DTM.ToString & "+137:" & Format(DateTime.Now, "yyyyMMdd") & ":102'")
@@ -510,7 +511,7 @@ Public Class EdifactSync
         Print(fhOutput, EdifactKeywords.NAD.ToString & "+BY+10724312::91'")
         Print(fhOutput, EdifactKeywords.NAD.ToString & "+IV+10724312::91'")
 
-        Print(fhOutput, EdifactKeywords.NAD.ToString & "+DP+" & varLR_Kunden_Nr & "::91++" & sanitizeForEdifact(varKunde_Name) & "+" & iOrder.deliveryCustomer.street & "+" & iOrder.deliveryCustomer.location & "++" & iOrder.deliveryCustomer.postcode & "'")
+        Print(fhOutput, EdifactKeywords.NAD.ToString & "+DP+" & varLR_Kunden_Nr & "::91++" & sanitizeForEdifact(varKunde_Name) & "+" & sanitizeForEdifact(iOrder.deliveryCustomer.street) & "+" & sanitizeForEdifact(iOrder.deliveryCustomer.location) & "++" & iOrder.deliveryCustomer.postcode & "'")
 
 
         If varKunde_Name2 <> "" Then
@@ -539,11 +540,11 @@ Public Class EdifactSync
 
         Print(fhOutput, EdifactKeywords.PIA.ToString & "+1+" & op.articleNo & ":IN'")
         Print(fhOutput, EdifactKeywords.IMD.ToString & "+F++:::" & varPostext & "'")
-        ' N0 rounds to whole numbers and inserts the current culture's group separator, e.g. 1500
-        ' becomes "1.500" under a German culture.
-        Print(fhOutput, EdifactKeywords.QTY.ToString & "+21:" & varMenge.ToString("N0") & ":" & op.articleProp.unit & "'")
-        Print(fhOutput, EdifactKeywords.QTY.ToString & "+52:" & varPackmass.ToString("N0") & ":Stk'")
-        varSegmente += 3
+        ' F0 rounds to whole numbers and writes no group separator, so 1500 stays "1500" under any
+        ' culture.
+        Print(fhOutput, EdifactKeywords.QTY.ToString & "+21:" & varMenge.ToString("F0") & ":" & op.articleProp.unit & "'")
+        Print(fhOutput, EdifactKeywords.QTY.ToString & "+52:" & varPackmass.ToString("F0") & ":Stk'")
+        varSegmente += 5
     End Sub
 
 
@@ -612,7 +613,6 @@ Public Class EdifactSync
                         End If
 
                     Next op
-                    varSegmente -= 1
 
                     KonvertBestellungEnde()
 
@@ -622,7 +622,7 @@ Public Class EdifactSync
 
             Next iOrder
 
-            Print(fhOutput, EdifactKeywords.UNZ.ToString() & "+1+471'")
+            Print(fhOutput, EdifactKeywords.UNZ.ToString() & "+" & varCountGefunden & "+471'")
 
             FileClose(fhOutput)
 
@@ -636,6 +636,7 @@ Public Class EdifactSync
             Return True
         Catch ex As Exception
             logError(ex, "Failed in stapel_erstellen")
+            FileClose(fhOutput)
         End Try
 
         Return False
@@ -940,9 +941,9 @@ Public Class EdifactSync
 
 
         If String.IsNullOrEmpty(posData.var_QTY_BestM) Then ' attempt to obtain amount from previously imported position
-            If Not String.IsNullOrEmpty(posData.var_RFF_ON_AuftrNr) Then
-                logDebug(zPrefix & " var_QTY_BestM (OrdersPosition.Amount) is missing, determining by ordersPositionNo: " & posData.var_RFF_ON_AuftrNr & " ...", True)
-                Dim ordersPositionObjectList = getListByFilter("ordersPositionID = '" & posData.var_RFF_ON_AuftrNr.Replace("'", "''") & "'", GetType(OrdersPosition), RootNameSpace).Cast(Of OrdersPosition).ToList
+            If Not String.IsNullOrEmpty(posData.var_RFF_ON_BestPosNr) Then
+                logDebug(zPrefix & " var_QTY_BestM (OrdersPosition.Amount) is missing, determining by ordersPositionNo: " & posData.var_RFF_ON_BestPosNr & " ...", True)
+                Dim ordersPositionObjectList = getListByFilter("ordersPositionID = '" & posData.var_RFF_ON_BestPosNr.Replace("'", "''") & "'", GetType(OrdersPosition), RootNameSpace).Cast(Of OrdersPosition).ToList
                 If ordersPositionObjectList.Count = 1 Then
                     posData.var_QTY_BestM = CStr(ordersPositionObjectList.First.amount)
                     logDebug("-> found 1 ordersposition: " & ordersPositionObjectList.First.translatedDocumentName & " -> set amount to: " & CStr(ordersPositionObjectList.First.amount), True)
@@ -1675,7 +1676,7 @@ gotOrderPosition:
                 If obj.editMode Then obj.CancelEdit(obj.editedByObject)
             Next
 
-            toggleDisableStuffDuringAutoProcessing(True)
+            toggleDisableStuffDuringAutoProcessing(False)
             waitScreen.closeWaitScreen()
         End Try
 

@@ -235,7 +235,7 @@ Public Class HartmannSync
                 LogManager.logHartmannSync(" Bearbeite Auftrag an Kunde: " & customerID & ", Lieferkunde: " & deliveryCustomerID)
 
                 ' Kunde aus Dranolor NG DB lesen
-                Dim orderCustomer As Customer = DirectCast(ObjectCreationManager.getObjectByID(CInt(customerID), GetType(Customer), RootNameSpace), Customer)
+                Dim orderCustomer As Customer = DirectCast(ObjectCreationManager.getObjectByID(If(String.IsNullOrEmpty(customerID), 0, CInt(customerID)), GetType(Customer), RootNameSpace), Customer)
 
                 ' An unknown customer drops the whole order without archiving the file.
                 If IsNothing(orderCustomer) OrElse String.IsNullOrEmpty(customerID) OrElse CDbl(customerID) <= 0 Then
@@ -422,7 +422,7 @@ Public Class HartmannSync
             LogManager.logError(ex, germanTargetName & " Datei-Verarbeitung fehlgeschlagen", True, True)
 
         Finally
-            toggleDisableStuffDuringAutoProcessing(True)
+            toggleDisableStuffDuringAutoProcessing(False)
             ' The wait screen is closed on every exit path, including the early Return 0 and
             ' Return Nothing.
             If Not IsNothing(_waitScreen) Then
@@ -591,7 +591,7 @@ Public Class HartmannSync
             Else
                 LogManager.logToTargetSync(SYNC_TARGET, "Datenübertragung fehlgeschlagen. " & ex.Message, True, True, , True)
                 LogManager.logError(ex, "Datenübertragung fehlgeschlagen.")
-                RaiseEvent SyncFinishedDisplayMessages(True)
+                RaiseEvent SyncFinishedDisplayMessages(False)
             End If
 
         Finally

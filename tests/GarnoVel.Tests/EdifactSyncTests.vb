@@ -22,7 +22,7 @@ Public Class EdifactSyncTests
         grant("OP_write", "sync_edifact")
         DataBaseManager.executeNonQuery("CREATE TABLE CustomerExtraField (customerID INTEGER PRIMARY KEY, LRCustomerNo TEXT)", main)
         DataBaseManager.executeNonQuery("INSERT INTO CustomerExtraField VALUES (10001, '98765'), (10002, '98766')", main)
-        Call New Customer With {.customerID = 10001, .name1 = "Praxis", .name2 = "Dr. Muster", .street = "Hauptstr. 1", .location = "Berlin", .postcode = "10115"}.Save()
+        Call New Customer With {.customerID = 10001, .name1 = "Praxis", .name2 = "Dr. Muster", .street = "Hauptstr. 1+3", .location = "Berlin", .postcode = "10115"}.Save()
         Call New Customer With {.customerID = 10002, .name1 = "Heim+Pflege", .street = "Parkweg 5", .location = "Berlin", .postcode = "10117"}.Save()
     End Sub
 
@@ -42,27 +42,44 @@ Public Class EdifactSyncTests
 
     <Fact>
     Public Sub CreateOrder_WritesOpenOrdersToTheOrderFileAndMarksThemTransmitted()
-        Dim first = newOrder(10001, "Bitte liefern", ("A100", 5), ("A200", 2))
+        Dim first = newOrder(10001, "Bitte liefern", ("A100", 1500), ("A200", 2))
         Dim second = newOrder(10002, Nothing, ("A300", 1))
 
-        Assert.True(New EdifactSync().startProcess(BaseSync.BackgroundThreadType.Auftrag_Erstellen))
+        Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(New EdifactSync().startProcess(BaseSync.BackgroundThreadType.Auftrag_Erstellen))
+        Finally
+            Globalization.CultureInfo.DefaultThreadCurrentCulture = Nothing
+        End Try
 
         Dim ids = first.ordersPositions.Select(Function(p) p.ordersPositionID).Concat(second.ordersPositions.Select(Function(p) p.ordersPositionID)).ToList()
         Dim content = Regex.Replace(File.ReadAllText(orderFile()), "\+\d{6}:\d{4}\+471", "+DATE+471")
         content = Regex.Replace(content, "DTM\+137:\d{8}:102", "DTM+137:TODAY:102")
         Assert.Equal("UNA:+.? 'UNB+UNOA:3+10724312:14+4021447000008:14+DATE+471+++++EANCOM'" &
                      $"UNH+471+ORDERS:D:96A:UN:EAN008'BGM+220+{first.ordersID}+9'DTM+137:TODAY:102'FTX+ZZZ+3++Bitte liefern'RFF+ON:{first.ordersID}'RFF+IT:98765'" &
-                     "NAD+SU+4021447000008::9'NAD+BY+10724312::91'NAD+IV+10724312::91'NAD+DP+98765::91++Praxis Dr. Muster+Hauptstr. 1+Berlin++10115'" &
-                     $"LIN+{ids(0)}'PIA+1+LR-A100:SA'PIA+1+A100:IN'IMD+F++:::Artikel A100 'QTY+21:5:Stk'QTY+52:10:Stk'" &
-                     $"LIN+{ids(1)}'PIA+1+LR-A200:SA'PIA+1+A200:IN'IMD+F++:::Artikel A200 'QTY+21:2:Stk'QTY+52:10:Stk'UNS+S'UNT+19+471'" &
+                     "NAD+SU+4021447000008::9'NAD+BY+10724312::91'NAD+IV+10724312::91'NAD+DP+98765::91++Praxis Dr. Muster+Hauptstr. 1 3+Berlin++10115'" &
+                     $"LIN+{ids(0)}'PIA+1+LR-A100:SA'PIA+1+A100:IN'IMD+F++:::Artikel A100 'QTY+21:1500:Stk'QTY+52:10:Stk'" &
+                     $"LIN+{ids(1)}'PIA+1+LR-A200:SA'PIA+1+A200:IN'IMD+F++:::Artikel A200 'QTY+21:2:Stk'QTY+52:10:Stk'UNS+S'UNT+24+471'" &
                      $"UNH+471+ORDERS:D:96A:UN:EAN008'BGM+220+{second.ordersID}+9'DTM+137:TODAY:102'RFF+ON:{second.ordersID}'RFF+IT:98766'" &
                      "NAD+SU+4021447000008::9'NAD+BY+10724312::91'NAD+IV+10724312::91'NAD+DP+98766::91++Heim Pflege+Parkweg 5+Berlin++10117'" &
-                     $"LIN+{ids(2)}'PIA+1+LR-A300:SA'PIA+1+A300:IN'IMD+F++:::Artikel A300 'QTY+21:1:Stk'QTY+52:10:Stk'UNS+S'UNT+31+471'UNZ+1+471'", content)
+                     $"LIN+{ids(2)}'PIA+1+LR-A300:SA'PIA+1+A300:IN'IMD+F++:::Artikel A300 'QTY+21:1:Stk'QTY+52:10:Stk'UNS+S'UNT+17+471'UNZ+2+471'", content)
         Dim saved = ObjectCreationManager.getListByFilter("1 = 1", GetType(Orders), main).Cast(Of Orders).ToList()
         Assert.All(saved, Sub(o)
                               Assert.True(o.transmitted)
                               Assert.True(o.documentPrinted.HasValue)
                           End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub CreateOrder_AfterAFailedWrite_WritesTheNextFile()
+        newOrder(10001, "", ("A100", 5))
+        DataBaseManager.executeNonQuery("UPDATE ArticleMed SET shippingUnit = NULL", main)
+        Assert.False(New EdifactSync().startProcess(BaseSync.BackgroundThreadType.Auftrag_Erstellen))
+        DataBaseManager.executeNonQuery("UPDATE ArticleMed SET shippingUnit = 10", main)
+
+        Assert.True(New EdifactSync().startProcess(BaseSync.BackgroundThreadType.Auftrag_Erstellen))
+
+        Assert.EndsWith("UNT+17+471'UNZ+1+471'", File.ReadAllText(orderFile()))
     End Sub
 
     <Fact>

@@ -48,6 +48,7 @@ Public Class HartmannSyncTests
                                              End Sub)
         Assert.Empty(Directory.GetFiles(download))
         Assert.Single(Directory.GetFiles(Path.Combine(folder, "hartmann", "archive", "download"), "*TA_200000001_1.xml"))
+        Assert.EndsWith("Bedienelemente aktiviert", File.ReadAllLines(Path.Combine(LogManager.LogFolder, "general.log")).Last(Function(l) l.Contains("Bedienelemente")))
     End Sub
 
     <Fact>
@@ -72,6 +73,18 @@ Public Class HartmannSyncTests
 
         Assert.Empty(mandates())
         Assert.Equal(2, Directory.GetFiles(download).Length)
+    End Sub
+
+    <Fact>
+    Public Sub Import_OrderWithoutCustomerNumber_IsSkippedAndTheNextImported()
+        File.WriteAllText(Path.Combine(download, "TA_200000006_1.xml"), "<Order version=""1.0""><OrderHeader><ReferencedOrder><BuyerOrderNumber>200000006</BuyerOrderNumber></ReferencedOrder>" &
+            "<BuyerParty><PartnerID type=""Distributor"">10002</PartnerID><PartnerName1>Praxis</PartnerName1></BuyerParty></OrderHeader>" &
+            "<OrderLine><LineNumber type=""Buyer"">1</LineNumber><quantity>1</quantity><AdditionalIdentification type=""Customer"">A100</AdditionalIdentification></OrderLine></Order>")
+        writeOrder("200000007", "10001", "10002", "A100")
+
+        Assert.True(import())
+
+        Assert.Equal("HARTMANN 200000007", Assert.Single(mandates()).internalDescription)
     End Sub
 
     <Fact>
