@@ -151,9 +151,11 @@ Public Class UCTabBergmannSync
     Public Sub toggleAutoSync(enableTimer As Boolean)
         If bergmannSync.isNightlyAutoSyncRunning Then
             LogManager.logDebug("Won't toggle autosync, autosync is already running.")
+            Exit Sub
         End If
         If enableTimer = True Then
-            ' I activate
+            ' I activate; a timer already running is replaced, so it is stopped first
+            If Not IsNothing(tmeHourlyTimer) Then tmeHourlyTimer.Dispose()
             If bergmannSync.SYNC_TEST_MODE Then
                 ' 60000 ms means test mode checks once a minute.
                 tmeHourlyTimer = New System.Timers.Timer With {.Interval = 60000}
@@ -323,9 +325,10 @@ Public Class UCTabBergmannSync
                 Return True
             End If
         Catch ex As Exception
+            LogManager.logError(ex, "Andere Tabs konnten nicht geschlossen werden.")
         End Try
         ' This returns False when there is no GlobalWindow or the close throws, and the exception
-        ' is swallowed.
+        ' is logged.
         Return False
     End Function
 
@@ -340,6 +343,7 @@ Public Class UCTabBergmannSync
                 LogManager.logInfo("Keine letzten Tabs vorhanden.")
             End If
         Catch ex As Exception
+            LogManager.logError(ex, "Letzte Tabs konnten nicht wiederhergestellt werden.", True, True)
         End Try
     End Sub
 

@@ -307,7 +307,7 @@ Public Class UCTabEdifactSync
     ''' Saves the current tab list before closing the others, but only when more than one tab is
     ''' open ("A,B" splits into 2 and is saved). A lone tab never overwrites an earlier snapshot.
     ''' Returns True only when the global window exists and closing succeeded. Exceptions are
-    ''' swallowed and give False.
+    ''' logged and give False.
     ''' </summary>
     Private Function closeOtherOpenTabs() As Boolean
         Try
@@ -321,6 +321,7 @@ Public Class UCTabEdifactSync
                 Return True
             End If
         Catch ex As Exception
+            LogManager.logError(ex, "Andere Tabs konnten nicht geschlossen werden.", True, True)
         End Try
         Return False
     End Function
@@ -340,6 +341,7 @@ Public Class UCTabEdifactSync
                 LogManager.logInfo("Keine letzten Tabs vorhanden.", True, False)
             End If
         Catch ex As Exception
+            LogManager.logError(ex, "Letzte Tabs konnten nicht wiederhergestellt werden.", True, True)
         End Try
     End Sub
 
