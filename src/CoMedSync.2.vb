@@ -71,7 +71,7 @@ Partial Public Class CoMedSync
                 ' one match throws below.
                 Dim newExternalArticle As ExternalArticle = If(newExternalArticleList.Count = 1, newExternalArticleList.First, Nothing)
                 Dim oldExternalArticle As ExternalArticle = If(oldExternalArticleList.Count = 1, oldExternalArticleList.First, Nothing)
-                Dim internalArticle As Article = Nothing
+                Dim internalArticle As Article = If(IsNothing(oldExternalArticle), Nothing, oldExternalArticle.internalArticle)
 
                 ' These checks sit outside the per-row Try, so more than one catalog match aborts
                 ' the whole run through the outer Catch. Every later row stays pending.
@@ -122,6 +122,8 @@ Partial Public Class CoMedSync
                                     internalArticle.state = State.getState(State.DefaultStates.LOCKED, "Article")
                                     logMsg &= ", NeueANr schon verknüpft, Alten internen Artikel auf Status Löschen gesetzt. "
                                 End If
+                                result2 = newExternalArticle.Save()
+                                If Not result2.HasValue Then Throw New Exception($"Der neue externe Artikel {newExternalArticle.translatedDocumentName} konnte nicht gespeichert werden.")
                             Else
                                 ' No int. Art. attached to new int. Art. so far -> attach old int. article to new ext. article
                                 newExternalArticle.internalArticle = internalArticle

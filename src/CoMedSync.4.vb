@@ -413,7 +413,7 @@ Partial Public Class CoMedSync
                                         ' them. The article must match either the order article
                                         ' number or articleProp's orderArticleNo, ignoring case.
                                         If Not CStr(PosAttRow.Item("artikelnr").ToString.ToLower) = CStr(
-                                                orderPos.orderArticleNo.ToLower) AndAlso Not PosAttRow.Item("artikelnr").ToString.ToLower = orderPos.articleProp.orderArticleNo.ToLower Then
+                                                orderPos.orderArticleNo.ToLower) AndAlso (IsNothing(orderPos.articleProp) OrElse Not PosAttRow.Item("artikelnr").ToString.ToLower = orderPos.articleProp.orderArticleNo.ToLower) Then
                                             Dim articleMismatchText As String = bestellung.translatedDocumentName &
                                                                     " aus dem alten System enthält stornierte Positionen. Position " &
                                                                     orderPos.position & "|" & bestellung.ordersPositions.Count &
@@ -1199,7 +1199,7 @@ Partial Public Class CoMedSync
                 If obj.editMode Then obj.CancelEdit(obj.editedByObject)
             Next
 
-            toggleDisableStuffDuringAutoProcessing(True)
+            toggleDisableStuffDuringAutoProcessing(False)
         End Try
     End Function
 

@@ -120,7 +120,7 @@ Partial Public Class CoMedSync
                                 ' it is kept only if its article number matches, ignoring case,
                                 ' either the position's or the article property's order number.
                                 If rowPos("artikelnr").ToString.ToLower <> op.orderArticleNo.ToLower AndAlso
-                                        rowPos("artikelnr").ToString.ToLower <> op.articleProp.orderArticleNo.ToLower Then
+                                        (IsNothing(op.articleProp) OrElse rowPos("artikelnr").ToString.ToLower <> op.articleProp.orderArticleNo.ToLower) Then
                                     LogManager.logComedSync($"{logTag}{bestellung.translatedDocumentName} aus dem alten System enthält stornierte Positionen und kann daher nicht bearbeitet werden. Position {op.position}|{bestellung.ordersPositions.Count}" &
                                                         $": Die Aufrueck Artikelbestellnr. {rowPos("artikelnr")} stimmt nicht mit der Bestellposition überein: {op.orderArticleNo} (menge_geliefert: {rowPos("menge_geliefert")}, Verpackungseinheit unbekannt). ", True, True, False, True)
                                     Continue For
@@ -162,7 +162,7 @@ Partial Public Class CoMedSync
                             End If
 
                             LogManager.logComedSync($"{logTag}{bestellung.translatedDocumentName}: Prüfe Position {op.position} ({op.ID}) von {bestellung.ordersPositions.Count}..", True, True, False, False)
-                            If String.IsNullOrEmpty(rowPos("liefer_kw")) Then
+                            If String.IsNullOrEmpty(rowPos("liefer_kw").ToString) Then
                                 LogManager.logComedSync($"{logTag}{op.translatedFullDocumentName}: liefer_kw nicht gesetzt, überspringe Eintrag.", True, True, False, False)
                                 Continue For
                             ElseIf Not String.IsNullOrEmpty(op.internalDescription) AndAlso op.internalDescription.ToLower.Contains(rowPos("liefer_kw").ToString.ToLower) Then
@@ -202,7 +202,7 @@ Partial Public Class CoMedSync
             LogManager.logComedSync("Fehlgeschlagen: Aufrueck_LT verarbeiten: " & Environment.NewLine & ex.Message, True, True, False, True)
             LogManager.logError(ex, "Fehlgeschlagen: Aufrueck_LT verarbeiten", True, Not isNightlyAutoSyncRunning)
         Finally
-            toggleDisableStuffDuringAutoProcessing(True)
+            toggleDisableStuffDuringAutoProcessing(False)
 
         End Try
     End Function

@@ -156,7 +156,7 @@ Partial Public Class CoMedSync
                                     Dim safePacketNumber As String = packetNumber.Replace("'", "''")
                                     Dim sqlEntry As String = "IF NOT EXISTS (SELECT 1 FROM Delivery WHERE OrdersID = " & oBestellung.ID & " AND PackageNumber = '" & safePacketNumber & "')" &
                                     " INSERT INTO Delivery (OrdersID, DeliveryServiceID, PackageNumber, DeliveryNoteDate) VALUES ({0}, {1}, '{2}', '{3:yyyy-MM-ddTHH:mm:ss.fff}')"
-                                    sqlEntry = String.Format(sqlEntry, oBestellung.ID, deliveryService.ID, safePacketNumber, DataBaseManager.GetDateNullString(deliveryDate))
+                                    sqlEntry = String.Format(sqlEntry, oBestellung.ID, If(IsNothing(deliveryService), "NULL", deliveryService.ID), safePacketNumber, DataBaseManager.GetDateNullString(deliveryDate))
                                     newSQLcommands.Add(sqlEntry)
                                 Next
                             Else
@@ -197,7 +197,7 @@ Partial Public Class CoMedSync
                                         If prow("referenznr").ToString.Length < 4 Then
 
                                             'Tritt dann auf, wenn man vergessen hat, alte Aufträge als komplett storniert zu kennzeichnen!
-                                            If Not Object.Equals(prow("artikelnr").ToString.ToLower(), bpos.orderArticleNo.ToLower()) AndAlso Not Object.Equals(prow("artikelnr").ToString.ToLower(), bpos.articleProp.orderArticleNo.ToLower()) Then
+                                            If Not Object.Equals(prow("artikelnr").ToString.ToLower(), bpos.orderArticleNo.ToLower()) AndAlso (IsNothing(bpos.articleProp) OrElse Not Object.Equals(prow("artikelnr").ToString.ToLower(), bpos.articleProp.orderArticleNo.ToLower())) Then
                                                 LogManager.logComedSync(oBestellung.translatedDocumentName & " aus dem alten System enthält stornierte Positionen und kann daher nicht in den importierbaren Lieferschein aufgenommen werden. Position " & bpos.position & "|" & oBestellung.ordersPositions.Count & ": Die Aufrueck_H Artikelbestellnr. " & prow("artikelnr") & " stimmt nicht mit der Bestellposition überein: " & bpos.orderArticleNo & " (menge_geliefert: " & prow("menge_geliefert") & ", Verpackungseinheit unbekannt). ",,,, True)
                                                 ' Continue For skips only this order position. The
                                                 ' loop goes on with the next bpos for the same
@@ -370,6 +370,8 @@ Partial Public Class CoMedSync
                         ' The count includes both Delivery and DeliveryPosition statements,
                         ' including those the existence checks skip.
                         LogManager.logDebug(newSQLcommands.Count & " Co-med-Lieferungen mit " & shopDS.Tables("position").Rows.Count & " Positionen aktualisiert.")
+                    Else
+                        Throw New Exception("Aufrueck_H nicht erfolgreich, Fehler beim Speichern der Co-Med-Lieferungen.")
                     End If
                 Else
                     LogManager.logInfo("Keine Co-Med Lieferungen in Aufrueck_H.xml gefunden", True)
@@ -380,8 +382,8 @@ Partial Public Class CoMedSync
                 LogManager.logComedSync("[INFO] Aufrueck_H (Händler): " & rowcount & " Zeilen verarbeitet.", True, True, True, isNightlyAutoSyncRunning)
                 LogManager.logComedSync("_________________________", , , , isNightlyAutoSyncRunning)
 
-                ' The file is archived whether or not ExecuteSQLCommands reported success. Only an
-                ' exception keeps it in place.
+                ' The file is archived only after ExecuteSQLCommands reported success. An exception,
+                ' including a failed execution, keeps it in place.
                 archiveFiles(1, transferFilenames(ShopFileType.OrderReturnInhouse))
             End If
 
@@ -392,7 +394,7 @@ Partial Public Class CoMedSync
             LogManager.logComedSync("Fehlgeschlagen: Aufrueck_H verarbeiten: " & Environment.NewLine & ex.Message, True, True,, True)
             LogManager.logError(ex, "Fehlgeschlagen: Aufrueck_H verarbeiten", True, Not isNightlyAutoSyncRunning)
         Finally
-            toggleDisableStuffDuringAutoProcessing(True)
+            toggleDisableStuffDuringAutoProcessing(False)
         End Try
         Return Nothing
 

@@ -288,7 +288,7 @@ Partial Public Class CoMedSync
         Finally
             ' Runs on every exit, including the early Return 0, so the wait screen is always
             ' hidden.
-            toggleDisableStuffDuringAutoProcessing(True)
+            toggleDisableStuffDuringAutoProcessing(False)
 
             If Not IsNothing(BaseSync._waitScreen) Then
                 BaseSync._waitScreen.closeWaitScreen(windowWaitScreen.DisplayModeOption.Hide)
@@ -312,9 +312,9 @@ Partial Public Class CoMedSync
 
             text = Trim(text)
 
-            ' At most 49 characters are taken first, so the cut below searches for a space within
-            ' them.
-            Dim newDescription As String = text.Substring(0, Math.Min(49, text.Length))
+            ' A text of up to 50 characters is kept whole. Of a longer one at most 49 characters
+            ' are taken first, so the cut below searches for a space within them.
+            Dim newDescription As String = If(text.Length > COLSIZE_ARTICLE_DESCRIPTION, text.Substring(0, 49), text)
             Dim newDescription2 As String = ""
             Dim newFullText As String = ""
 
@@ -337,6 +337,8 @@ Partial Public Class CoMedSync
                         Dim desc_2_pos As Integer = newDescription2.LastIndexOf(" ") + 1
                         newDescription2 = newDescription2.Substring(0, desc_2_pos)
                         newFullText = text.Substring(desc_pos + desc_2_pos)
+                    Else
+                        newFullText = text.Substring(desc_pos + 49)
                     End If
 
                 Else

@@ -30,9 +30,9 @@ Partial Public Class CoMedSync : Inherits BaseSync
 #End Region 'declarations
 
     ''' <summary>
-    ''' Reads every file matching the transfer pattern for the type into one dataset. Returns
-    ''' Nothing if the type has no pattern, no file matches, a file is empty, the user declines a
-    ''' full catalogue, or a read error stops the run.
+    ''' Reads every file matching the transfer pattern for the type into one dataset; an empty
+    ''' file is moved aside and skipped. Returns Nothing if the type has no pattern, no file
+    ''' matches, the user declines a full catalogue, or a read error stops the run.
     ''' </summary>
     Public Function getShopDataset(ByVal _type As BaseSync.ShopFileType _
                                    , Optional ByVal doArchiving As Boolean = False) As DataSet
@@ -59,8 +59,8 @@ Partial Public Class CoMedSync : Inherits BaseSync
                 My.Computer.FileSystem.MoveFile(file, localDownloadPath & "archiv\" & "datei_leer_" _
                                                 & Year(Now) & Month(Now) & Day(Now) & ".xml", True)
                 LogManager.logToTargetSync(SYNC_TARGET, "XML-Datei ist leer und kann nicht verarbeitet werden: " & file, True, True, True, True)
-                ' Any rows already read from earlier files are discarded.
-                Return Nothing
+                ' Rows already read from earlier files are kept.
+                Continue For
             End If
             If _type = ShopFileType.ArticleData Then
                 ' Cancel ends the whole call, not just this file. Nightly runs never ask.
@@ -84,7 +84,10 @@ Partial Public Class CoMedSync : Inherits BaseSync
                 ' After the loop this holds the last file that was read successfully.
                 data.DataSetName = file
                 If doArchiving Then archiveFiles(1, file)
+                ' Rows of a fully read file are kept; the Catch drops the rows of a failed one.
+                data.AcceptChanges()
             Catch ex As Exception
+                data.RejectChanges()
                 LogManager.logError(ex, " Failed parsing XML-File " & file)
                 LogManager.logToTargetSync(SYNC_TARGET, "Fehler beim Einlesen der XML-Datei, Einspielen nicht möglich: " & ex.Message, True, True, False, True)
                 ' Only these cases stop or prompt. Otherwise the error is logged and the loop
