@@ -214,7 +214,7 @@ Protected Overrides Function artikel_verarbeiten_thread() As Boolean
                             ' valid when the file leaves them empty.
                             Case ixbevelShopColumns.ShippingUnit, "pznfaktor", ixbevelShopColumns.PriceUnit
                                 articleFieldsToUpdate.Add(columnName, "1")
-                            Case ixbevelShopColumns.MedicalSupply, ixbevelShopColumns.Medicine, ixbevelShopColumns.VAT, ixbevelShopColumns.Cost, ixbevelShopColumns.RetailPrice1, ixbevelShopColumns.RRP, "nettoartikel", "ek_zl", "vk2", "min_vk2", "vk3", "min_vk3", "vk4", "min_vk4", "vk_nka", "verpackgroesse", "charge", "snr", ixbevelShopColumns.ArticleSpecialPriceValue, ixbevelShopColumns.ArticleSpecialPriceStart, ixbevelShopColumns.ArticleSpecialPriceStop, "hoehe", "breite", "laenge", "volumen", "gewicht", "apothekenpflicht", "chemoverbot", "frachtkostenpflichtig", "rueckgabe_nicht_moeglich"
+                            Case ixbevelShopColumns.MedicalSupply, ixbevelShopColumns.Medicine, ixbevelShopColumns.VAT, ixbevelShopColumns.Cost, ixbevelShopColumns.RetailPrice1, ixbevelShopColumns.RRP, "nettoartikel", "ek_zl", "vk2", "min_vk2", "vk3", "min_vk3", "vk4", "min_vk4", "vk_nka", "verpackgroesse", "charge", "snr", ixbevelShopColumns.ArticleSpecialPriceValue, "hoehe", "breite", "laenge", "volumen", "gewicht", "apothekenpflicht", "chemoverbot", "frachtkostenpflichtig", "rueckgabe_nicht_moeglich"
                                 ' Numeric columns default to "0" so the Decimal.Parse calls below
                                 ' succeed. VAT, Cost and RetailPrice1 must still be present as
                                 ' columns, because they are read without a ContainsKey check.
@@ -222,7 +222,7 @@ Protected Overrides Function artikel_verarbeiten_thread() As Boolean
                             Case Else
                                 articleFieldsToUpdate.Add(columnName, Nothing)
                         End Select
-                    ElseIf columnName.ToLower = ixbevelShopColumns.ShippingUnit.ToLower AndAlso rowContent = "0" Then
+                    ElseIf (columnName.ToLower = ixbevelShopColumns.ShippingUnit.ToLower OrElse columnName.ToLower = ixbevelShopColumns.PriceUnit.ToLower) AndAlso rowContent = "0" Then
                         articleFieldsToUpdate.Add(columnName, "1")
                     Else
                         articleFieldsToUpdate.Add(columnName, Trim(rowContent))
@@ -627,12 +627,12 @@ Protected Overrides Function artikel_verarbeiten_thread() As Boolean
                         For Each lockedArticle As Article In filteredAndLockedArticles
                             ' Only articles that carry one of this sync's lock markers qualify for
                             ' unlocking.
-                            If lockedArticle.internalDescription.ToUpper.Contains(txtLockedOld.ToUpper) OrElse lockedArticle.internalDescription.ToUpper.Contains(txtLockedOld2.ToUpper) OrElse lockedArticle.internalDescription.ToUpper.Contains(txtLockedNew.ToUpper) Then
+                            If Not IsNothing(lockedArticle.internalDescription) AndAlso (lockedArticle.internalDescription.ToUpper.Contains(txtLockedOld.ToUpper) OrElse lockedArticle.internalDescription.ToUpper.Contains(txtLockedOld2.ToUpper) OrElse lockedArticle.internalDescription.ToUpper.Contains(txtLockedNew.ToUpper)) Then
                                 ' An article with a successor stays locked, and the loop moves on
                                 ' to the next locked candidate.
                                 If lockedArticle.successorArticleID.HasValue Then
                                     'Node locked state with successor false
-                                    LogManager.logIxbevelSync("Kann " & extArticle.translatedDocumentName & " NICHT mit internem " & filteredAndLockedArticles.First.translatedDocumentName & " verknüpfen, da dieser gesperrt ist und einen Nachfolgeartikel hat." & searchText, True, True, showSyncLogAfterSyncCompleted:=True)
+                                    LogManager.logIxbevelSync("Kann " & extArticle.translatedDocumentName & " NICHT mit internem " & lockedArticle.translatedDocumentName & " verknüpfen, da dieser gesperrt ist und einen Nachfolgeartikel hat." & searchText, True, True, showSyncLogAfterSyncCompleted:=True)
                                 Else
                                     'Unlock article and link with external one.
                                     internalArticle = lockedArticle
@@ -935,10 +935,9 @@ Protected Overrides Function artikel_verarbeiten_thread() As Boolean
 
                         With extArticle.internalArticle
                             ' Both dates are parsed with the current culture. An empty stop date
-                            ' has already been defaulted to "0", which Date.Parse rejects, so a
-                            ' special price with a start but no stop ends the run.
+                            ' stays Nothing and means the special price has no stop date.
                             Dim specialPriceStart As DateTime = Date.Parse(articleFieldsToUpdate(ixbevelShopColumns.ArticleSpecialPriceStart))
-                            Dim specialPriceEnd As DateTime = Date.Parse(articleFieldsToUpdate(ixbevelShopColumns.ArticleSpecialPriceStop))
+                            Dim specialPriceEnd As DateTime? = If(IsNothing(articleFieldsToUpdate(ixbevelShopColumns.ArticleSpecialPriceStop)), CType(Nothing, DateTime?), Date.Parse(articleFieldsToUpdate(ixbevelShopColumns.ArticleSpecialPriceStop)))
                             Dim specialPrice As Decimal = Decimal.Parse(articleFieldsToUpdate(ixbevelShopColumns.ArticleSpecialPriceValue))
 
                             ' this is the price of the article, per shippingunit, but we want price/currentUnit
@@ -948,7 +947,7 @@ Protected Overrides Function artikel_verarbeiten_thread() As Boolean
                             ' devide "per packs" Price by pricing unit, because we want the price for ONE item
                             Dim convertedSpecialPrice As Decimal = CDec(Fix(specialPrice / .articleMed.priceUnit * .articleMed.shippingUnit * 100 + 0.9) / 10000)
 
-                            LogManager.logIxbevelSync(.translatedDocumentName & ": Verarbeite Sonderpreis " & convertedSpecialPrice.ToString("C2") & " (Regulär VK1: " & .retailPrice1 & ") " & specialPriceStart.ToString("dd.MM.yyyy") & " - " & specialPriceEnd.ToString("dd.MM.yyyy") _
+                            LogManager.logIxbevelSync(.translatedDocumentName & ": Verarbeite Sonderpreis " & convertedSpecialPrice.ToString("C2") & " (Regulär VK1: " & .retailPrice1 & ") " & specialPriceStart.ToString("dd.MM.yyyy") & " - " & If(specialPriceEnd.HasValue, specialPriceEnd.Value.ToString("dd.MM.yyyy"), "") _
                                        , True, True)
 
                             If convertedSpecialPrice > 0 Then

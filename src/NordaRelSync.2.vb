@@ -81,7 +81,7 @@ Partial Public Class NordaRelSync
                 If oldExternalArticles.Count > 1 Then Throw New Exception("Mehrere externe Artikel mit ArtikelnummerCO" & row.Item("ArticleNoOld") & " vorhanden, breche Artikeltausch einspielen ab..")
 
 
-                LogManager.logComed("[" & currentRow & "|" & articleReplacementDataTable.Rows.Count & "] Artikeltausch " & row.Item("ArticleNoOld") & " -> " & row.Item("ArticleNoNew") & ": " & If(Not IsNothing(newExternalArticle), "[x]", "[ ]") & " Neue ANR: " & If(Not IsNothing(newExternalArticle), newExternalArticle.translatedDocumentName, "-") & " | " & If(Not IsNothing(oldExternalArticle), "[x]", "[ ]") & " Alte ANR: " & If(Not IsNothing(oldExternalArticle), oldExternalArticle.translatedDocumentName, "-") & " | Interner alter Artikel: " & If(Not IsNothing(internalArticleToAdjustExternally), internalArticleToAdjustExternally.translatedDocumentName, "-") & If(IsNothing(oldExternalArticle), " -> Kein Artikeltausch notwendig", ""), True, True, False, False)
+                LogManager.logComed("[" & currentRow & "|" & articleReplacementDataTable.Rows.Count & "] Artikeltausch " & row.Item("ArticleNoOld") & " -> " & row.Item("ArticleNoNew") & ": " & If(Not IsNothing(newExternalArticle), "[x]", "[ ]") & " Neue ANR: " & If(Not IsNothing(newExternalArticle), newExternalArticle.translatedDocumentName, "-") & " | " & If(Not IsNothing(oldExternalArticle), "[x]", "[ ]") & " Alte ANR: " & If(Not IsNothing(oldExternalArticle), oldExternalArticle.translatedDocumentName, "-") & " | Interner alter Artikel: " & If(Not IsNothing(oldExternalArticle) AndAlso Not IsNothing(oldExternalArticle.internalArticle), oldExternalArticle.internalArticle.translatedDocumentName, "-") & If(IsNothing(oldExternalArticle), " -> Kein Artikeltausch notwendig", ""), True, True, False, False)
 
                 Try
                     If Not IsNothing(oldExternalArticle) Then
@@ -107,6 +107,7 @@ Partial Public Class NordaRelSync
 
                             If Not IsNothing(newExternalArticle.internalArticle) Then
 
+                                If newExternalArticle.Save() Is Nothing Then Throw New Exception("Der neue externe Artikel " & newExternalArticle.translatedDocumentName & " konnte nicht gespeichert werden.")
                                 If Not IsNothing(internalArticleToAdjustExternally) Then
                                     internalArticleToAdjustExternally.successorArticle = newExternalArticle.internalArticle
                                     internalArticleToAdjustExternally.internalDescription &= " | Comed-Abgleich: Nachfolger-Artikel gesetzt auf " & newExternalArticle.internalArticle.translatedDocumentName & "(" & newExternalArticle.internalArticle.orderArticleNo & ")"

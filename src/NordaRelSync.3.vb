@@ -569,7 +569,7 @@ Partial Public Class NordaRelSync
 					o.CancelEdit(o.editedByObject)
 				End If
 			Next
-			toggleDisableStuff(True)
+			toggleDisableStuff(False)
 		End Try
 		Return Nothing
 	End Function

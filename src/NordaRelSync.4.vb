@@ -27,7 +27,7 @@ Partial Public Class NordaRelSync
             Dim line1 As String
             Dim line2 As String
             Dim line3 As String
-            line1 = text.Substring(0, Math.Min(49, text.Length))
+            line1 = If(text.Length > COLSIZE_ARTICLE_DESCRIPTION, text.Substring(0, 49), text)
             line2 = ""
             line3 = ""
             ' Short texts stay in description. Longer ones break after the last space in the first
@@ -50,6 +50,8 @@ Partial Public Class NordaRelSync
                         ' 44: line1 is 45 chars; line2 is read from 45, its last space at 40 gives
                         ' 41 chars; line3 starts at 41 + 45 = 86.
                         line3 = text.Substring(spaceIndex + line1.Length)
+                    Else
+                        line3 = text.Substring(spaceIndex + line2.Length)
                     End If
                 Else
                     line2 = text.Substring(spaceIndex)
@@ -235,6 +237,7 @@ Partial Public Class NordaRelSync
                 ' Every matching file is merged into the same "stapel" DataSet, so one result can
                 ' hold tables from several files.
                 ds.ReadXml(xtr)
+                ds.AcceptChanges()
 
                 xtr.Close()
                 xtr = Nothing
@@ -257,6 +260,8 @@ Partial Public Class NordaRelSync
                         End If
                     End If
                 End If
+                ' Rows read from the skipped file before the error are dropped again.
+                ds.RejectChanges()
                 LogManager.logComed("Einspielen der Datei wurde übersprungen: " & ex.Message)
             Finally
                 Try

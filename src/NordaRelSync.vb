@@ -65,7 +65,7 @@ Partial Public Class NordaRelSync
 
                 countArticle += 1 'Sämtliche Zeilen des Dataset durchlaufen und entweder aktuallisieren oder neu anlegen
                 Dim extArticle As ExternalArticle = Nothing
-                Dim articleList = ObjectCreationManager.getListByFilter($"articleNo = 'CO{Replace(Trim(artikelRow.Item("artikelnr")), "'", "''")}' OR articleNo LIKE 'CO{Replace(Trim(artikelRow.Item("artikelnr")), "'", "''")}' AND vendorID = {SystemOptionsManager.ComedVendorID}", GetType(ExternalArticle), RootNameSpace).Cast(Of ExternalArticle).ToList
+                Dim articleList = ObjectCreationManager.getListByFilter($"(articleNo = 'CO{Replace(Trim(artikelRow.Item("artikelnr")), "'", "''")}' OR articleNo LIKE 'CO{Replace(Trim(artikelRow.Item("artikelnr")), "'", "''")}') AND vendorID = {SystemOptionsManager.ComedVendorID}", GetType(ExternalArticle), RootNameSpace).Cast(Of ExternalArticle).ToList
 
                 ' The database filter also matches with LIKE. Only exact article numbers are kept,
                 ' so wildcard characters in a number cannot pull in other articles.
@@ -159,9 +159,9 @@ Partial Public Class NordaRelSync
                                 vals.Add(valName, Nothing)
                             End If
                         Else
-                            ' An abgabeeinheit of 0 becomes 1, because every price is multiplied
-                            ' by the shipping unit and would otherwise become 0.
-                            If valName = "abgabeeinheit" AndAlso val = "0" Then
+                            ' An abgabeeinheit or preiseinheit of 0 becomes 1, because every price
+                            ' is multiplied by the shipping unit and divided by the price unit.
+                            If (valName = "abgabeeinheit" OrElse valName = "preiseinheit") AndAlso val = "0" Then
                                 vals.Add(valName, "1")
                             Else
                                 vals.Add(valName, Trim(CStr(val)))
@@ -391,6 +391,9 @@ Partial Public Class NordaRelSync
                                     'Artikelnr. intern ist gleich Bestellnr. oder Co-Med Artikelnr. bereits angepasst und passen.
                                     'Kann davon ausgegangen werden, dass der Artikel passt und verknüpft werden kann .
                                     LogManager.logComed("Verknüpfe " & extArticle.translatedDocumentName & " mit " & .translatedDocumentName & " (Co-Med Artikelnr. " & artikelRow.Item("artikelnr") & ", interne Artikelnr. " & .articleNo)
+                                    extArticle.internalArticle = existingArticle.First
+                                    If .editMode = False Then .BeginEdit(extArticle)
+                                    .externalArticle = extArticle
                                 Else
                                     LogManager.logComed("Verknüpfe " & extArticle.translatedDocumentName & " NICHT mit " & .translatedDocumentName & " da Artikelnr. intern nicht passt: " & .articleNo & " (Co-Med Artikelnr. " & artikelRow.Item("artikelnr"))
                                     'Artikelnr.intern und Bestellnr. stimmen nicht mit Co-Med Artikelnr. überein, dieser Artikel könnte, stimmt aber evtl. nicht mit dem Co-Med Artikel überein. -> Nichts machen. Verknüpfung nicht erstellen.
@@ -514,11 +517,11 @@ Partial Public Class NordaRelSync
                         ' The start date is compared as text against "01.01.2000 00:00:00", so it
                         ' only counts as a placeholder when written exactly that way. Date.Parse
                         ' below follows the current culture.
-                        If Not String.IsNullOrWhiteSpace(vals("vkw")) AndAlso vals("vkw") <> "0" AndAlso Not vals("vkw_start").ToString.Equals("01.01.2000 00:00:00") Then
+                        If Not String.IsNullOrWhiteSpace(vals("vkw")) AndAlso vals("vkw") <> "0" AndAlso Not IsNothing(vals("vkw_start")) AndAlso Not vals("vkw_start").ToString.Equals("01.01.2000 00:00:00") Then
                             'Sonderpreis
                             With extArticle.internalArticle
                                 Dim vk_start As Date = Date.Parse(vals("vkw_start"))
-                                Dim vk_ende As Date = Date.Parse(vals("vkw_ende"))
+                                Dim vk_ende As Date? = If(IsNothing(vals("vkw_ende")), CType(Nothing, Date?), Date.Parse(vals("vkw_ende")))
                                 Dim vkw = Decimal.Parse(vals("vkw"))
 
                                 ' Uses the internal article's units, which were copied from the
@@ -526,7 +529,7 @@ Partial Public Class NordaRelSync
                                 ' step so special and regular prices are scaled the same way.
                                 Dim newRetailPriceSpecial As Decimal = Fix((CDec(vkw) / .articleMed.priceUnit * .articleMed.shippingUnit * 100 + 0.9)) / 10000
 
-                                LogManager.logComed(.translatedDocumentName & ": Verarbeite Sonderpreis " & CDec(newRetailPriceSpecial).ToString("C2") & " (Regulär VK1: " & .retailPrice1 & ") " & vk_start.ToString("dd.MM.yyyy") & " - " & vk_ende.ToString("dd.MM.yyyy"))
+                                LogManager.logComed(.translatedDocumentName & ": Verarbeite Sonderpreis " & CDec(newRetailPriceSpecial).ToString("C2") & " (Regulär VK1: " & .retailPrice1 & ") " & vk_start.ToString("dd.MM.yyyy") & " - " & If(vk_ende.HasValue, vk_ende.Value.ToString("dd.MM.yyyy"), ""))
 
                                 If newRetailPriceSpecial > 0 Then
                                     ' Special prices are matched by their start date only. A match
