@@ -100,7 +100,7 @@ Public Class BergmannSyncTests
         Assert.Equal("groß", created.description2)
         Assert.Equal(2.5D, created.articleMed.shippingUnit)
         Assert.False(File.Exists(download("artikel_1.xml")))
-        Assert.EndsWith("Bedienelemente aktiviert", File.ReadAllLines(Path.Combine(folder, "log", "general.log")).Last(Function(l) l.Contains("Bedienelemente")))
+        Assert.EndsWith("Bedienelemente aktiviert", lastControlsSwitch())
     End Sub
 
     Private Sub writeOrder(orderNo As String)
@@ -128,7 +128,7 @@ Public Class BergmannSyncTests
         Assert.Equal({3D, 2D}, mandate.mandatePositions.Select(Function(p) p.amount))
         Assert.Contains("Artikel B300 nicht vorhanden, Position übersprungen", LogManager.getTargetSyncCollectedMessages(LogManager.SyncTarget.Bergmann))
         Assert.False(File.Exists(download("auftrag_5001.xml")))
-        Assert.EndsWith("Bedienelemente aktiviert", File.ReadAllLines(Path.Combine(folder, "log", "general.log")).Last(Function(l) l.Contains("Bedienelemente")))
+        Assert.EndsWith("Bedienelemente aktiviert", lastControlsSwitch())
     End Sub
 
     <Fact>

@@ -48,7 +48,7 @@ Public Class HartmannSyncTests
                                              End Sub)
         Assert.Empty(Directory.GetFiles(download))
         Assert.Single(Directory.GetFiles(Path.Combine(folder, "hartmann", "archive", "download"), "*TA_200000001_1.xml"))
-        Assert.EndsWith("Bedienelemente aktiviert", File.ReadAllLines(Path.Combine(LogManager.LogFolder, "general.log")).Last(Function(l) l.Contains("Bedienelemente")))
+        Assert.EndsWith("Bedienelemente aktiviert", lastControlsSwitch())
     End Sub
 
     <Fact>

@@ -34,6 +34,13 @@ Public Module TestData
     End Function
 
     ''' <summary>
+    ''' The last line of the general log in which a step disabled or enabled the controls.
+    ''' </summary>
+    Public Function lastControlsSwitch() As String
+        Return File.ReadAllLines(Path.Combine(LogManager.LogFolder, "general.log")).Last(Function(l) l.Contains("Bedienelemente"))
+    End Function
+
+    ''' <summary>
     ''' The mandates imported into the ExternalHub database.
     ''' </summary>
     Public Function mandates() As List(Of Mandate)
