@@ -15,8 +15,8 @@ Public Class EdifactSync
 
 
     ''' <summary>
-    ''' KonvertBeginn and KonvertBestellungKopf write these identifiers as literals, so changing
-    ''' them here does not change the order file.
+    ''' The parties' identifiers in the order file: senderGLN for buyer and invoicee,
+    ''' recipientGLN for the supplier.
     ''' </summary>
     Public Const senderGLN As String = "10724312"
     Public Const recipientGLN As String = "4021447000008"
@@ -469,9 +469,8 @@ Public Class EdifactSync
         ' "'" as terminator.
         Print(fhOutput, EdifactKeywords.UNA.ToString & ":+.? '")
         ' Under EDIFACT, the UNB control reference 471 must match the one in UNZ, and UNH's
-        ' reference must match UNT's. The identifiers are written as literals here, not read from
-        ' senderGLN and recipientGLN.
-        Print(fhOutput, EdifactKeywords.UNB.ToString & "+UNOA:3+10724312:14+4021447000008:14+" & Format(DateTime.Now, "yyMMdd") & ":" & Format(DateTime.Now, "HHmm") & "+471+++++EANCOM'")
+        ' reference must match UNT's.
+        Print(fhOutput, EdifactKeywords.UNB.ToString & "+UNOA:3+" & senderGLN & ":14+" & recipientGLN & ":14+" & Format(DateTime.Now, "yyMMdd") & ":" & Format(DateTime.Now, "HHmm") & "+471+++++EANCOM'")
     End Sub
 
     Private Sub KonvertBestellungKopf(iOrder As Orders)
@@ -507,9 +506,9 @@ Public Class EdifactSync
             varSegmente += 1
         End If
 
-        Print(fhOutput, EdifactKeywords.NAD.ToString & "+SU+4021447000008::9'")
-        Print(fhOutput, EdifactKeywords.NAD.ToString & "+BY+10724312::91'")
-        Print(fhOutput, EdifactKeywords.NAD.ToString & "+IV+10724312::91'")
+        Print(fhOutput, EdifactKeywords.NAD.ToString & "+SU+" & recipientGLN & "::9'")
+        Print(fhOutput, EdifactKeywords.NAD.ToString & "+BY+" & senderGLN & "::91'")
+        Print(fhOutput, EdifactKeywords.NAD.ToString & "+IV+" & senderGLN & "::91'")
 
         Print(fhOutput, EdifactKeywords.NAD.ToString & "+DP+" & varLR_Kunden_Nr & "::91++" & sanitizeForEdifact(varKunde_Name) & "+" & sanitizeForEdifact(iOrder.deliveryCustomer.street) & "+" & sanitizeForEdifact(iOrder.deliveryCustomer.location) & "++" & iOrder.deliveryCustomer.postcode & "'")
 
