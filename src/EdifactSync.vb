@@ -113,7 +113,7 @@ Public Class EdifactSync
         End Get
     End Property
 
-    Private varSegmente As String
+    Private varSegmente As Integer
     ''' <summary>
     ''' File number for the FileOpen and Print calls; no other file may be open under number 3 while
     ''' the order file is written.
