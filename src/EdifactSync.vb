@@ -1232,8 +1232,8 @@ Public Class EdifactSync
                         ' order is then no longer in edit mode, it is not saved below.
                         If drPos!posnr = drPos!referenznr AndAlso iOrder.containsCancellatedPosition Then
                             ' ORDER HAS A CANCELLATED POSITION, DO EXTRA LOGIC
-                            Dim iOrderPostionMatchingPosNo = iOrder.ordersPositions.FindAll(Function(x) x.orderArticleNo = drPos("artikelnr") AndAlso Not x.cancellation)
-                            If (iOrderPostionMatchingPosNo.Count > 1) Or (iOrderPostionMatchingPosNo.Count = 0) Then
+                            Dim iOrderPositionsMatchingArticleNo = iOrder.ordersPositions.FindAll(Function(x) x.orderArticleNo = drPos("artikelnr") AndAlso Not x.cancellation)
+                            If (iOrderPositionsMatchingArticleNo.Count > 1) Or (iOrderPositionsMatchingArticleNo.Count = 0) Then
 
                                 logEdifactSync(iOrder.translatedDocumentName & " aus dem alten System enthält eine stornierte Position aber mehrere passende Position zu " & drPos("artikelnr") & Environment.NewLine & "Automatische Zubuchung nicht möglich. Bestellung bitte von Hand zubuchen.", True, True, False, True)
                                 iOrder.CancelEdit(iOrder)
