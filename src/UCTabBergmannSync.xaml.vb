@@ -216,9 +216,9 @@ Public Class UCTabBergmannSync
             ' duplicate name the first entry wins.
             If IsNothing(Me.originalIcons) Then
                 Me.originalIcons = New Dictionary(Of String, ImageSource)
-                For Each currbwm As RibbonButtonDranoLor In MyBase.RibbonButtons(ACLs.ACLResource.TagResource.BergmannSyncResource.ToString)
-                    If Not String.IsNullOrEmpty(currbwm.Name) AndAlso Not Me.originalIcons.Keys.Contains(currbwm.Name) Then
-                        Me.originalIcons.Add(currbwm.Name, currbwm.LargeImageSource)
+                For Each buttonFromList As RibbonButtonDranoLor In MyBase.RibbonButtons(ACLs.ACLResource.TagResource.BergmannSyncResource.ToString)
+                    If Not String.IsNullOrEmpty(buttonFromList.Name) AndAlso Not Me.originalIcons.Keys.Contains(buttonFromList.Name) Then
+                        Me.originalIcons.Add(buttonFromList.Name, buttonFromList.LargeImageSource)
                     End If
                 Next
             End If
