@@ -234,7 +234,7 @@ Public Class UCTabBergmannSync
                             '  Applications is allowed to do the execution
                             Dim retval As Boolean? = Nothing
                             ' Names are compared in upper case, so the match ignores case.
-                            Select Case (CType(sender, Object).Name.ToString.ToUpper)
+                            Select Case (sender.Name.ToString.ToUpper)
 
                                 Case "rbChkBergmannSyncAutoNightMode".ToUpper
                                     If TypeOf (sender) Is System.Windows.Controls.Ribbon.RibbonToggleButton Then
