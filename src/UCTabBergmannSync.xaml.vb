@@ -368,10 +368,9 @@ Public Class UCTabBergmannSync
             If String.IsNullOrEmpty(message) AndAlso (afterSuccessfullRun = False) Then
                 LogManager.logInfo("Keine Bergmann Lognachrichten vorhanden.")
             Else
-                ' vbOKCancel and MessageBoxResult.OK both have the value 1, so this test is true
-                ' only when the user clicks OK. The dialog shows at most 3500 characters, but the
-                ' full message goes to the clipboard.
-                If (vbOKCancel = MessageBox.Show(If(afterSuccessfullRun = True, "Abgleich abgeschlossen. ", "") & "Folgende Nachrichten in Zwischenablage kopieren?" & Environment.NewLine & If(message.Length > 3500, message.Substring(0, 3500) & " (..)", message), "Bergmann Abgleich abgeschlossen", MessageBoxButton.OKCancel)) Then
+                ' The dialog shows at most 3500 characters, but the full message goes to the
+                ' clipboard.
+                If (MessageBoxResult.OK = MessageBox.Show(If(afterSuccessfullRun = True, "Abgleich abgeschlossen. ", "") & "Folgende Nachrichten in Zwischenablage kopieren?" & Environment.NewLine & If(message.Length > 3500, message.Substring(0, 3500) & " (..)", message), "Bergmann Abgleich abgeschlossen", MessageBoxButton.OKCancel)) Then
                     My.Computer.Clipboard.SetText(message)
                     LogManager.logInfo("Text in Zwischenablage kopiert.")
                 End If
