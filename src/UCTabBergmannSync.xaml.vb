@@ -38,7 +38,6 @@ Public Class UCTabBergmannSync
                     If Not IsNothing(parentWindow) Then
                         Dim parentRibbonTabs = parentWindow.getMyRibbonTabs(ACLs.ACLResource.TagResource.BergmannSyncResource.ToString)
                         For Each curTab As System.Windows.Controls.Ribbon.RibbonTab In parentRibbonTabs
-                            Dim myTogglebutton = VisualTreeHelpers.FindChild(Of System.Windows.Controls.Ribbon.RibbonToggleButton)(curTab, "rbChkBergmannSyncAutoNightMode")
                             For Each curRibbonGroupDranoLor As RibbonGroupDranoLor In curTab.Items
                                 For Each itm In CType(curRibbonGroupDranoLor, Windows.Controls.ItemsControl).Items
                                     ' The exact type has to match, so a subclass of

@@ -4,7 +4,6 @@
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Controls.Ribbon
-Imports System.Windows.Media
 
 Public Delegate Sub InWrongThreadDelegate()
 
@@ -197,24 +196,5 @@ Public Class UCArticleData
             [RaiseEvent](e)
         End RaiseEvent
     End Event
-
-End Class
-
-Public Class VisualTreeHelpers
-
-    ''' <summary>
-    ''' The first element below parent of type T with that name, or Nothing.
-    ''' </summary>
-    Public Shared Function FindChild(Of T As DependencyObject)(parent As DependencyObject, childName As String) As T
-        If IsNothing(parent) Then Return Nothing
-        For i As Integer = 0 To VisualTreeHelper.GetChildrenCount(parent) - 1
-            Dim child = VisualTreeHelper.GetChild(parent, i)
-            Dim element = TryCast(child, FrameworkElement)
-            If TypeOf child Is T AndAlso (String.IsNullOrEmpty(childName) OrElse (Not IsNothing(element) AndAlso element.Name = childName)) Then Return DirectCast(child, T)
-            Dim found = FindChild(Of T)(child, childName)
-            If Not IsNothing(found) Then Return found
-        Next
-        Return Nothing
-    End Function
 
 End Class
