@@ -39,7 +39,7 @@ Public Class UCTabBergmannSync
                         Dim parentRibbonTabs = parentWindow.getMyRibbonTabs(ACLs.ACLResource.TagResource.BergmannSyncResource.ToString)
                         For Each curTab As System.Windows.Controls.Ribbon.RibbonTab In parentRibbonTabs
                             For Each curRibbonGroupDranoLor As RibbonGroupDranoLor In curTab.Items
-                                For Each itm In CType(curRibbonGroupDranoLor, Windows.Controls.ItemsControl).Items
+                                For Each itm In curRibbonGroupDranoLor.Items
                                     ' The exact type has to match, so a subclass of
                                     ' RibbonToggleButton is not found.
                                     If Not IsNothing(itm) AndAlso (itm.GetType.Equals(GetType(System.Windows.Controls.Ribbon.RibbonToggleButton))) Then
