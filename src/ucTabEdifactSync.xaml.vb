@@ -472,7 +472,7 @@ Public Class UCTabEdifactSync
                         End If
                     Next
                 End If
-                Dim cfg As Configs.GarnoVelConfig = Configs.ConfigManager.getConfig(Configs.GarnoVelConfig.RootNameSpace)
+                Configs.ConfigManager.getConfig(Configs.GarnoVelConfig.RootNameSpace)
                 isTabInitialized = True
             End If
         Catch ex As Exception
