@@ -226,8 +226,8 @@ Public Class HartmannSync
                     ' A non-empty note becomes a prefix: "<note> | <sync tag> <order no>". This is
                     ' why the duplicate check also searches by substring.
                     Dim lieferhinweis As String = shopDataSet.Tables("OrderOptions").Rows(0).Item("Lieferhinweis")
-                    If Not String.IsNullOrEmpty(lieferhinweis.ToString()) Then
-                        newMandateInternalName = lieferhinweis.ToString() & " | " & newMandateInternalName
+                    If Not String.IsNullOrEmpty(lieferhinweis) Then
+                        newMandateInternalName = lieferhinweis & " | " & newMandateInternalName
                         LogManager.logDebug("- InternalDescription set to: " & newMandateInternalName)
                     End If
                 End If
