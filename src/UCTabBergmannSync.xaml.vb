@@ -171,7 +171,7 @@ Public Class UCTabBergmannSync
         ' The config is written only when the value really changes.
         If Not RBControl.Configs.GarnoVelConfig.NightModeAutoSync = enableTimer Then
             RBControl.Configs.GarnoVelConfig.NightModeAutoSync = enableTimer
-            Configs.ConfigManager.saveConfig((GetType(RBControl.Configs.GarnoVelConfig)))
+            Configs.ConfigManager.saveConfig(GetType(RBControl.Configs.GarnoVelConfig))
         End If
 
         ' The ribbon state is synced only on the UI thread. It is compared first, so IsChecked is

@@ -415,7 +415,7 @@ Public Class UCTabEdifactSync
         Get
             If SystemOptionsManager.LohmannRauscherVendorID.HasValue AndAlso SystemOptionsManager.LohmannRauscherVendorID > 0 Then
                 If IsNothing(_EdifactVendor) Then
-                    _EdifactVendor = ObjectCreationManager.getObjectByID((SystemOptionsManager.LohmannRauscherVendorID), GetType(Vendor), RootNameSpace, ObjectCreationManager.LoadSource.Database, IsolationLevel.ReadCommitted)
+                    _EdifactVendor = ObjectCreationManager.getObjectByID(SystemOptionsManager.LohmannRauscherVendorID, GetType(Vendor), RootNameSpace, ObjectCreationManager.LoadSource.Database, IsolationLevel.ReadCommitted)
                     If IsNothing(_EdifactVendor) Then
                         LogManager.logError(Nothing, "Vendor for LohmannRauscher VendorID " & SystemOptionsManager.LohmannRauscherVendorID & " does not exist.", True, False)
                     End If
