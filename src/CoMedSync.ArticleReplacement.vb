@@ -9,8 +9,7 @@ Partial Public Class CoMedSync
 #Region "Artikeltausch einspielen"
 
     Function artikel_tausch_thread() As Boolean
-        Dim summewurdelaengs As Integer = 0
-        Dim log_temp As New List(Of String)
+        Dim replacedArticlesCount As Integer = 0
         Dim articlesToUpdateFTS As List(Of Article) = New List(Of Article)
         Dim i As Integer = 0
 
@@ -82,7 +81,7 @@ Partial Public Class CoMedSync
 
                 Try
                     Dim logMsg As String
-                    Dim result2 As Integer?
+                    Dim saveResult As Integer?
                     ' Without an old external article nothing is relinked or renamed, but the row
                     ' is still marked complete below.
                     If Not IsNothing(oldExternalArticle) Then
@@ -122,8 +121,8 @@ Partial Public Class CoMedSync
                                     internalArticle.state = State.getState(State.DefaultStates.LOCKED, "Article")
                                     logMsg &= ", NeueANr schon verknüpft, Alten internen Artikel auf Status Löschen gesetzt. "
                                 End If
-                                result2 = newExternalArticle.Save()
-                                If Not result2.HasValue Then Throw New Exception($"Der neue externe Artikel {newExternalArticle.translatedDocumentName} konnte nicht gespeichert werden.")
+                                saveResult = newExternalArticle.Save()
+                                If Not saveResult.HasValue Then Throw New Exception($"Der neue externe Artikel {newExternalArticle.translatedDocumentName} konnte nicht gespeichert werden.")
                             Else
                                 ' No int. Art. attached to new int. Art. so far -> attach old int. article to new ext. article
                                 newExternalArticle.internalArticle = internalArticle
@@ -134,8 +133,8 @@ Partial Public Class CoMedSync
                                 End If
                                 newExternalArticle.Save()
 
-                                result2 = newExternalArticle.Save()
-                                If Not result2.HasValue Then Throw New Exception($"Der neue externe Artikel {newExternalArticle.translatedDocumentName} konnte nicht gespeichert werden.")
+                                saveResult = newExternalArticle.Save()
+                                If Not saveResult.HasValue Then Throw New Exception($"Der neue externe Artikel {newExternalArticle.translatedDocumentName} konnte nicht gespeichert werden.")
                                 ' Attach new ext. Art. to old int. Art.
                                 If Not IsNothing(internalArticle) Then
                                     ' The raw, unprefixed table value is compared with the order
@@ -157,8 +156,8 @@ Partial Public Class CoMedSync
                             ' The internal article is saved before the old external article is
                             ' deleted, so a failed save leaves the old catalog entry in place.
                             If Not IsNothing(internalArticle) Then
-                                result2 = internalArticle.Save()
-                                If Not result2.HasValue Then Throw New Exception($"Der interne {internalArticle.translatedDocumentName} konnte nicht gespeichert werden.")
+                                saveResult = internalArticle.Save()
+                                If Not saveResult.HasValue Then Throw New Exception($"Der interne {internalArticle.translatedDocumentName} konnte nicht gespeichert werden.")
                             End If
                             If oldExternalArticle.Delete Then
                                 oldExternalArticle.Save()
@@ -173,7 +172,7 @@ Partial Public Class CoMedSync
                             logMsg &= ", Alte ANR in Externem Artikel gelöscht "
                             ' This counts only rows where an old external article was relinked,
                             ' deleted or renamed.
-                            summewurdelaengs += 1
+                            replacedArticlesCount += 1
 
                         Else ' ---------- Nur alter Ext. Art. vorhanden ->  2) Alte ANr. im alten ext. Art. durch neue ANr ersetzen
                             ' Here the old external article is kept and only its number changes,
@@ -183,8 +182,8 @@ Partial Public Class CoMedSync
                                     Throw New Exception($"{oldExternalArticle.translatedDocumentName} ist verlinkt mit internem Artikel, {internalArticle.translatedDocumentName} hat jedoch eine falsche Bestellnr.: {oldExternalArticle.internalArticle.orderArticleNo} statt {row("ArticleNoOld")}")
                                 Else
                                     internalArticle.orderArticleNo = row("ArticleNoNew")
-                                    result2 = internalArticle.Save()
-                                    If Not result2.HasValue Then Throw New Exception($"Der interne {internalArticle.translatedDocumentName} konnte nicht gespeichert werden.")
+                                    saveResult = internalArticle.Save()
+                                    If Not saveResult.HasValue Then Throw New Exception($"Der interne {internalArticle.translatedDocumentName} konnte nicht gespeichert werden.")
                                     logMsg &= ", Bestellnr. im internen Artikel angepasst."
                                 End If
                             End If
@@ -193,9 +192,9 @@ Partial Public Class CoMedSync
                                 oldExternalArticle.retailPrice = calculateRetailPriceMarkup(oldExternalArticle.cost, 0, SystemOptionsManager.RetailPriceMarkup(1))
                             End If
                             logMsg &= ", Alte ANr durch Neue ANR im externen Stamm ersetzt "
-                            result2 = oldExternalArticle.Save()
-                            If Not result2.HasValue Then Throw New Exception($"Der alte Externe Artikel {oldExternalArticle.translatedDocumentName} konnte nicht gespeichert werden.")
-                            summewurdelaengs += 1
+                            saveResult = oldExternalArticle.Save()
+                            If Not saveResult.HasValue Then Throw New Exception($"Der alte Externe Artikel {oldExternalArticle.translatedDocumentName} konnte nicht gespeichert werden.")
+                            replacedArticlesCount += 1
 
                         End If
 
@@ -243,7 +242,7 @@ Partial Public Class CoMedSync
 
             ' The trailing flag is only set when at least one article was swapped during the
             ' nightly run.
-            LogManager.logComedSync($"[INFO] Artikeltausch: {summewurdelaengs} Artikel getauscht.", , , , summewurdelaengs > 0 AndAlso isNightlyAutoSyncRunning)
+            LogManager.logComedSync($"[INFO] Artikeltausch: {replacedArticlesCount} Artikel getauscht.", , , , replacedArticlesCount > 0 AndAlso isNightlyAutoSyncRunning)
             LogManager.logComedSync("Artikeltausch - Ende")
             LogManager.logComedSync(BLANK)
 

@@ -8,7 +8,7 @@ Partial Public Class CoMedSync
     ''' after any exception, and otherwise the number of positions saved.
     ''' </summary>
     Private Function aufrueck_LT_verarbeiten() As Integer?
-        Dim lineIndex = 5
+        Dim totalSteps = 5
         Dim rowIndex = 0
         Dim increaseCounter = 0
 
@@ -25,7 +25,7 @@ Partial Public Class CoMedSync
                 Return -1
             End If
 
-            waitScreen.updateProgressMinor($"Aufrueck_LT Verarbeitung gestartet", 0, lineIndex)
+            waitScreen.updateProgressMinor($"Aufrueck_LT Verarbeitung gestartet", 0, totalSteps)
             Dim dsIn = getShopDataset(ShopFileType.OrderDeliveryDates, False)
             ' Returns without archiving, so an unusable file stays in the download folder.
             If IsNothing(dsIn) OrElse dsIn.Tables.Count <= 0 OrElse
