@@ -219,7 +219,6 @@ Partial Public Class CoMedSync
                         Dim kommissioniert As Decimal = CONST_kommissioniert / position.article.articleMed.shippingUnit
                         Dim reserviert As Decimal = CONST_reserviert / position.article.articleMed.shippingUnit
                         Dim offene_Menge As Decimal = CONST_offene_Menge / position.article.articleMed.shippingUnit
-                        Dim lieferKW = CONST_lieferKW
 
                         'Position gefunden, zeile zum einfügen in tabelle (Sql_commands) hinzufügen
                         Dim sql = " INSERT INTO [med].[OrderBacklog] (OrdersPositionID, Amount, DeliveredAmount, ReservedAmount, RemainingAmount, DeliveryDate, DeliveryWeek) VALUES " &
@@ -231,7 +230,7 @@ Partial Public Class CoMedSync
                                        GetDecimalNullString(reserviert),
                                        GetDecimalNullString(offene_Menge),
                                        GetDateNullString(CONST_Liefertermin),
-                                       GetTextNullString(lieferKW, False)
+                                       GetTextNullString(CONST_lieferKW, False)
                                        )
                         sqlCommands.Add(sql)
                         posInserted.Add(position.ordersPositionID)

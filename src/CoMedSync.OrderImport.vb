@@ -131,8 +131,8 @@ Partial Public Class CoMedSync
 
                 Dim sbemerkung As String = ds.Tables("bestellung").Rows(0)("bemerkung")
 
-                If Not String.IsNullOrEmpty(sbemerkung.ToString()) Then
-                    internalDescription = sbemerkung.ToString() & " | " & internalDescription
+                If Not String.IsNullOrEmpty(sbemerkung) Then
+                    internalDescription = sbemerkung & " | " & internalDescription
                     logDebug("- InternalDescription set to: " & internalDescription, True, Nothing)
                 End If
 

@@ -93,7 +93,7 @@ Partial Public Class CoMedSync
 
                         Dim comedOrderNo As String = comedOrderRow.Item("kundenbestellnr")
 
-                        If comedOrderNo.ToString.ToLower.Contains("kn") Then
+                        If comedOrderNo.ToLower.Contains("kn") Then
                             'e.g. KN62830
                             LogManager.logComedSync(
                                 $"{lineLogPrefix}Co-Med Auftrag in Zeile {lineNumber} hat keine numerische Kundenbestellnr: {comedOrderNo} entferne Suffix 'kn'")
@@ -412,8 +412,8 @@ Partial Public Class CoMedSync
                                         ' "3", get these extra checks, while longer values skip
                                         ' them. The article must match either the order article
                                         ' number or articleProp's orderArticleNo, ignoring case.
-                                        If Not CStr(PosAttRow.Item("artikelnr").ToString.ToLower) = CStr(
-                                                orderPos.orderArticleNo.ToLower) AndAlso (IsNothing(orderPos.articleProp) OrElse Not PosAttRow.Item("artikelnr").ToString.ToLower = orderPos.articleProp.orderArticleNo.ToLower) Then
+                                        If Not PosAttRow.Item("artikelnr").ToString.ToLower =
+                                                orderPos.orderArticleNo.ToLower AndAlso (IsNothing(orderPos.articleProp) OrElse Not PosAttRow.Item("artikelnr").ToString.ToLower = orderPos.articleProp.orderArticleNo.ToLower) Then
                                             Dim articleMismatchText As String = bestellung.translatedDocumentName &
                                                                     " aus dem alten System enthält stornierte Positionen. Position " &
                                                                     orderPos.position & "|" & bestellung.ordersPositions.Count &
@@ -785,7 +785,7 @@ Partial Public Class CoMedSync
                                             ' again, so reading the same file twice does not
                                             ' repeat it.
                                             If Not String.IsNullOrEmpty(PosAttRow.Item("lieferscheinnr")) AndAlso
-                                                    Not CStr(orderPos.mandatePosition.mandatePositionMed.CMDeliveryNo).Contains(
+                                                    Not orderPos.mandatePosition.mandatePositionMed.CMDeliveryNo.Contains(
                                                             CStr(PosAttRow.Item("lieferscheinnr"))) Then
 
                                                 If Not orderPos.mandatePosition.mandatePositionMed.editMode Then _

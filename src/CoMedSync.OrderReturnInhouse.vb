@@ -83,7 +83,7 @@ Partial Public Class CoMedSync
                     Dim kundenbestellnr As String = arow("kundenbestellnr")
                     ' "kn" is removed wherever it appears in the value, and the rest is
                     ' lower-cased, e.g. "12345KN" becomes "12345".
-                    If (kundenbestellnr.ToString().ToLower.Contains("kn")) Then
+                    If (kundenbestellnr.ToLower.Contains("kn")) Then
                         LogManager.logComedSync(logLineStarter & "Co-Med Auftrag in Zeile " & currentLineSM & " hat keine numerische Kundenbestellnr: " & kundenbestellnr & " entferne Suffix 'kn'")
                         kundenbestellnr = kundenbestellnr.ToLower().Replace("kn", "")
                     End If
@@ -94,8 +94,7 @@ Partial Public Class CoMedSync
                     Else
 
                         Dim oBestellung As Orders = Nothing
-                        Dim bestellnr As String = kundenbestellnr
-                        oBestellung = CType(ObjectCreationManager.getObjectByID(Integer.Parse(bestellnr), GetType(Orders), RootNameSpace, ObjectCreationManager.LoadSource.DB_), Orders)
+                        oBestellung = CType(ObjectCreationManager.getObjectByID(Integer.Parse(kundenbestellnr), GetType(Orders), RootNameSpace, ObjectCreationManager.LoadSource.DB), Orders)
 
                         ' The checks below run in this order, and the first one that applies skips
                         ' the whole order with a log entry. Only the final branch records
