@@ -8,12 +8,12 @@ Inherits BaseSync
 #Region "Process Article Data"
 Protected Overrides Function artikel_verarbeiten_thread() As Boolean
 
-    Dim kopfColumn As Integer = 8
+    Dim progressBarSize As Integer = 8
     Dim rowsProcessed As Integer = 0
     Dim saveEveryXRowUpdate As Integer = 100 'save bulk amounts of rows (because ArticleSave is slow)
     Dim objectsBulkSave As New List(Of BaseClassData)
     ' Within this method, the list is only read for the error report at the end of the run.
-    Dim externaObjectsBulkSave As New List(Of BaseClassData) 'save these with aborted changes incase only 1 object is edited
+    Dim skippedArticles As New List(Of BaseClassData) 'save these with aborted changes incase only 1 object is edited
     Dim articleGroupBulkSave As New List(Of ArticleGroup)
     Dim lastrowsProcessed As Integer = 0
     Dim totalRowsSaved As Integer = 0
@@ -38,7 +38,7 @@ Protected Overrides Function artikel_verarbeiten_thread() As Boolean
         '###################################################################################################
 
 
-        waitScreen.updateProgressMinor("Lese artikel.xml ein..", 0, progressBarSizes:=kopfColumn)
+        waitScreen.updateProgressMinor("Lese artikel.xml ein..", 0, progressBarSizes:=progressBarSize)
 
         Dim artikelDataSet As DataSet = getShopDataset(ShopFileType.ArticleData)
         If IsNothing(artikelDataSet) Then
@@ -68,13 +68,13 @@ Protected Overrides Function artikel_verarbeiten_thread() As Boolean
 
         Dim countRows As Integer = artikelDataSet.Tables("artikel").Rows.Count
         LogManager.logDebug("XML-Dateien enthalten " & countRows & " Artikel-Einträge")
-        Dim processedArticleCount As Integer = 0
+        Dim specialPriceCount As Integer = 0
 
         ' The locked state is loaded once for all rows.
         Dim stateLocked As State = State.getState(State.DefaultStates.Locked, GetType(Article).Name)
 
-        waitScreen.updateProgressMinor("Lade alle internen Artikel von Datenbank..", progressBarSizes:=kopfColumn)
-        waitScreen.updateProgressMinor("Bearbeite " & countRows & " externe Artikel und zugehörige interne Artikel..", progressBarSizes:=kopfColumn)
+        waitScreen.updateProgressMinor("Lade alle internen Artikel von Datenbank..", progressBarSizes:=progressBarSize)
+        waitScreen.updateProgressMinor("Bearbeite " & countRows & " externe Artikel und zugehörige interne Artikel..", progressBarSizes:=progressBarSize)
 
         ' Silent mode stays on for the whole loop and is reset in Finally.
         Article.silentMode = True
@@ -1006,7 +1006,7 @@ Protected Overrides Function artikel_verarbeiten_thread() As Boolean
                                 ' This counts every row that reaches a positive special price,
                                 ' including rows skipped because the price lies in the past. The
                                 ' total is logged after the loop.
-                                processedArticleCount += 1
+                                specialPriceCount += 1
 
                             Else
                                 LogManager.logIxbevelSync(.translatedDocumentName & ": Überspringe Sonderpreis <=0: " & specialPrice, True, True)
@@ -1031,7 +1031,7 @@ Protected Overrides Function artikel_verarbeiten_thread() As Boolean
                         'do not save this article, undo its changes
                         LogManager.logIxbevelSync("[FEHLER]  " & extArticle.internalArticle.translatedDocumentName & ": Kann nicht gespeichert werden, da der Artikel Fehler enthält. " & extArticle.internalArticle.Error & " Änderungen im Artikel werden rückgängig gemacht.", True, True, showSyncLogAfterSyncCompleted:=True)
                         extArticle.internalArticle.CancelEdit(extArticle)
-                        externaObjectsBulkSave.Add(extArticle.internalArticle)
+                        skippedArticles.Add(extArticle.internalArticle)
                     End If
                 End If
 
@@ -1075,8 +1075,8 @@ Protected Overrides Function artikel_verarbeiten_thread() As Boolean
 
         Next 'end of outer articleloop
 
-        If processedArticleCount > 0 Then
-            LogManager.logIxbevelSync(processedArticleCount & " Sonderpreise aktualisiert.", True, True)
+        If specialPriceCount > 0 Then
+            LogManager.logIxbevelSync(specialPriceCount & " Sonderpreise aktualisiert.", True, True)
         End If
 
         If objectsBulkSave.Count > 0 Then
@@ -1099,14 +1099,14 @@ Protected Overrides Function artikel_verarbeiten_thread() As Boolean
         ' Archiving happens only after every batch has been saved.
         archiveFiles(1, transferFilenames(ShopFileType.ArticleData))
 
-        If externaObjectsBulkSave.Count > 0 Then
+        If skippedArticles.Count > 0 Then
             Dim errorList = ""
             errorList = Environment.NewLine
-            For Each e In externaObjectsBulkSave
+            For Each e In skippedArticles
                 errorList &= e.translatedDocumentName & ": " & e.Error & Environment.NewLine
             Next
 
-            LogManager.logIxbevelSync(externaObjectsBulkSave.Count & " Artikel wurden übersprungen, da sie Fehler enthalten:" & errorList, True, True, True)
+            LogManager.logIxbevelSync(skippedArticles.Count & " Artikel wurden übersprungen, da sie Fehler enthalten:" & errorList, True, True, True)
         End If
 
 
