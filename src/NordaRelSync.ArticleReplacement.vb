@@ -55,9 +55,9 @@ Partial Public Class NordaRelSync
             LogManager.logComed("Beginn Tauschen von " & articleReplacementDataTable.Rows.Count & " Artikeln", True, True, False, False)
 
             '' get status for internal articles != "Deleted" (Locked status actually corresponds to "funktionslos" status)
-            Dim articleNotLockedState As State = State.getState(State.DefaultStates.locked, NameOf(Article))
+            Dim lockedState As State = State.getState(State.DefaultStates.locked, NameOf(Article))
             ' Thrown before the loop, so no row is processed without this state.
-            If (IsNothing(articleNotLockedState) OrElse articleNotLockedState.ID Is Nothing) Then
+            If (IsNothing(lockedState) OrElse lockedState.ID Is Nothing) Then
                 Throw New Exception("Kann Artikeltausch nicht durchführen, Status 'Article.Locked' nicht vorhanden.")
             End If
 
@@ -207,7 +207,7 @@ Partial Public Class NordaRelSync
 
 
                     '' log related articles (not replaced article),that have also the old order article no. without being linked with external article
-                    Dim relArticles As List(Of Article) = DirectCast(ObjectCreationManager.getListByFilter("orderArticleNo = '" & escapeSqlValue(row("ArticleNoOld")) & "' AND vendorID = " & SystemOptionsManager.ComedVendorID.Value & " AND stateID <> " & articleNotLockedState.ID, GetType(Article), RootNameSpace), IEnumerable).Cast(Of Article).ToList
+                    Dim relArticles As List(Of Article) = DirectCast(ObjectCreationManager.getListByFilter("orderArticleNo = '" & escapeSqlValue(row("ArticleNoOld")) & "' AND vendorID = " & SystemOptionsManager.ComedVendorID.Value & " AND stateID <> " & lockedState.ID, GetType(Article), RootNameSpace), IEnumerable).Cast(Of Article).ToList
                     ' Collected across all rows for the summary in the outer Finally.
                     relatedArticles.AddRange(relArticles)
                     If relArticles.Count > 0 Then

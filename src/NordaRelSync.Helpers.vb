@@ -119,19 +119,19 @@ Partial Public Class NordaRelSync
 
         ' ComedTransmissionPath + out
         ' ComedTransmissionPath + in
-        Dim comedOutPath As String = SystemOptionsManager.ComedTransmissionPath & If(modusInOut = 0, "out", "in")
+        Dim comedInOutPath As String = SystemOptionsManager.ComedTransmissionPath & If(modusInOut = 0, "out", "in")
         Try
             'check if transmission path is specified
             If (String.IsNullOrEmpty(SystemOptionsManager.ComedTransmissionPath)) Then
                 Throw New Exception("SystemOptions.ComedTransmissionPath (database table SysOpt) is not set.")
             End If
             'check if in and out dirs exist
-            If Not My.Computer.FileSystem.DirectoryExists(comedOutPath) Then
-                My.Computer.FileSystem.CreateDirectory(comedOutPath)
+            If Not My.Computer.FileSystem.DirectoryExists(comedInOutPath) Then
+                My.Computer.FileSystem.CreateDirectory(comedInOutPath)
             End If
             'check if archiv dir exists
-            If Not My.Computer.FileSystem.DirectoryExists(comedOutPath & "\archiv") Then
-                My.Computer.FileSystem.CreateDirectory(comedOutPath & "\archiv")
+            If Not My.Computer.FileSystem.DirectoryExists(comedInOutPath & "\archiv") Then
+                My.Computer.FileSystem.CreateDirectory(comedInOutPath & "\archiv")
             End If
 
             Dim filename As String = filePathOrName
@@ -140,23 +140,23 @@ Partial Public Class NordaRelSync
             ElseIf filePathOrName.Contains("\") Then
                 filename = Path.GetFileName(filePathOrName)
             Else
-                If Dir(comedOutPath & "\" & filePathOrName) = "" Then
+                If Dir(comedInOutPath & "\" & filePathOrName) = "" Then
                     LogManager.logDebug("auftragarchiv: No file for " & filePathOrName & " found.")
                 End If
             End If
 
             'search for files
-            Dim filesToArchive As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(comedOutPath, FileIO.SearchOption.SearchTopLevelOnly, filename)
+            Dim filesToArchive As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(comedInOutPath, FileIO.SearchOption.SearchTopLevelOnly, filename)
             For Each filePath As String In filesToArchive
                 Dim file As String = Path.GetFileName(filePath)
                 If (Not String.IsNullOrEmpty(filePath) AndAlso My.Computer.FileSystem.FileExists(filePath)) Then
-                    LogManager.logComed("Archivierung von " & comedOutPath & "\" & file)
+                    LogManager.logComed("Archivierung von " & comedInOutPath & "\" & file)
 
                     'archive
                     Dim dmcount As Integer
                     ' The archive name assumes a three-character extension: name without its last
                     ' four chars + "_yyyyMMdd" + optional "_n" + the extension.
-                    Dim filenameArchive = comedOutPath & "\archiv\" & Left(file, Len(file) - 4) & "_" & Format(Year(Now), "0000") & Format(Month(Now), "00") & Format(Day(Now), "00") & outputStr & "." & Right(file, 3)
+                    Dim filenameArchive = comedInOutPath & "\archiv\" & Left(file, Len(file) - 4) & "_" & Format(Year(Now), "0000") & Format(Month(Now), "00") & Format(Day(Now), "00") & outputStr & "." & Right(file, 3)
                     outputStr = ""
                     dmcount = 0
                     ' Counts up until a free name is found, so an archived file is never
@@ -164,9 +164,9 @@ Partial Public Class NordaRelSync
                     Do While My.Computer.FileSystem.FileExists(filenameArchive)
                         dmcount += 1
                         outputStr = "_" & Trim(Str(dmcount))
-                        filenameArchive = comedOutPath & "\archiv\" & Left(file, Len(file) - 4) & "_" & Format(Year(Now), "0000") & Format(Month(Now), "00") & Format(Day(Now), "00") & outputStr & "." & Right(file, 3)
+                        filenameArchive = comedInOutPath & "\archiv\" & Left(file, Len(file) - 4) & "_" & Format(Year(Now), "0000") & Format(Month(Now), "00") & Format(Day(Now), "00") & outputStr & "." & Right(file, 3)
                     Loop
-                    LogManager.logDebug("Archiving file from " & comedOutPath & "\" & file & " to archiv " & filenameArchive)
+                    LogManager.logDebug("Archiving file from " & comedInOutPath & "\" & file & " to archiv " & filenameArchive)
                     ' Copy before delete, so a failed copy leaves the source in place. The error
                     ' is only logged.
                     My.Computer.FileSystem.CopyFile(filePath, filenameArchive)
@@ -179,8 +179,8 @@ Partial Public Class NordaRelSync
             ' has no CoMedStock entry. That exception is caught only after the files were
             ' archived.
             If (Equals(filePathOrName, NordaRelSync.transferFilenames.Item(NordaRelSync.ComedFileType.CoMedStock))) Then
-                If My.Computer.FileSystem.FileExists(comedOutPath + "\lager.zip") Then
-                    My.Computer.FileSystem.DeleteFile(comedOutPath + "\lager.zip")
+                If My.Computer.FileSystem.FileExists(comedInOutPath + "\lager.zip") Then
+                    My.Computer.FileSystem.DeleteFile(comedInOutPath + "\lager.zip")
                 End If
             End If
         Catch ex As Exception

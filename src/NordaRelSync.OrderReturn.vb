@@ -14,9 +14,9 @@ Partial Public Class NordaRelSync
 	Private Shared Function aufrueck_verarbeiten() As Integer?
 		Dim success As Integer = 0
 		Dim changedBusinessObjects As New List(Of BaseClassData)
-		Dim maxResultAttempts As Integer = 5
+		Dim orderRowCount As Integer = 5
 		Dim rowCount As Integer = 0
-		Dim answer1 As Boolean? = Nothing
+		Dim userChoiceIsDuplicateLieferschein As Boolean? = Nothing
 
 		LogManager.logComed(BLANK, True)
 		LogManager.logComed("Aufrueck-Verarbeitung gestartet", True)
@@ -30,7 +30,7 @@ Partial Public Class NordaRelSync
 				Return -1
 			End If
 
-			waitScreen.updateProgressMinor("AUFRUECK-Verarbeitung gestartet", 0, maxResultAttempts)
+			waitScreen.updateProgressMinor("AUFRUECK-Verarbeitung gestartet", 0, orderRowCount)
 			Dim ds = NordaRelSync.getComedDataset(ComedFileType.CoMedOrderReturn)
 
 			' Without both tables the file is neither processed nor archived, and the function
@@ -43,9 +43,9 @@ Partial Public Class NordaRelSync
 
 				' From here on the value is the total for the progress bar (number of order rows);
 				' the initial 5 is only used for the first progress call.
-				maxResultAttempts = ds.Tables("auftrag").Rows.Count
+				orderRowCount = ds.Tables("auftrag").Rows.Count
 				For Each orderRow As DataRow In ds.Tables("auftrag").Rows
-					waitScreen.updateProgressMinor("Prüfe Co-Med Auftrag " & orderRow("kundenbestellnr") & " ..", rowCount, maxResultAttempts)
+					waitScreen.updateProgressMinor("Prüfe Co-Med Auftrag " & orderRow("kundenbestellnr") & " ..", rowCount, orderRowCount)
 					rowCount += 1
 					' Rows of this order are picked from the position table by the order number as
 					' text.
@@ -88,12 +88,12 @@ Partial Public Class NordaRelSync
 					End If
 
 					' An order changed today may be a re-import of the same file. The user's
-					' answer is kept in answer1 for the rest of the run, so the question is asked
+					' answer is kept in userChoiceIsDuplicateLieferschein for the rest of the run, so the question is asked
 					' at most once. Nightly mode never asks and skips such orders. Yes also skips
 					' the current order, No books it, and Cancel throws, so the Finally block
 					' cancels all open edits.
 					If order.modifyTime >= Date.Today Then
-						If answer1 Is Nothing Then
+						If userChoiceIsDuplicateLieferschein Is Nothing Then
 							If isNightlyAutoSyncRunning Then
 								LogManager.logDebug(order.translatedDocumentName + " wurde heute bereits von " + order.modifiedBy.abbreviatedName + " um " + order.modifyTime.ToString("HH:mm") + " Uhr geändert, [Nachtmodus -> Bestellung automatisch übersprungen]", True)
 								Continue For
@@ -101,20 +101,20 @@ Partial Public Class NordaRelSync
 								LogManager.logComed(order.translatedDocumentName + " wurde heute bereits von " + order.modifiedBy.abbreviatedName + " um " + order.modifyTime.ToString("HH:mm") + " Uhr geändert, Benutzerfrage, ob alle solche Bestellungen trotzdem zugebucht werden sollen.", True, True)
 								Select Case MessageBox.Show("ERNEUTE AUFRUECK.XML EINSPIELUNG?" + Environment.NewLine + order.translatedDocumentName + " wurde heute bereits von " + order.modifiedBy.abbreviatedName + " um " + order.modifyTime.ToString("HH:mm") + " Uhr geändert. Handelt es sich um eine erneute Einspielung dann klicken Sie [JA], um alle heute geänderten Bestellungen nicht einzuspielen, um eine doppelte Zubuchen zu verhindern." + Environment.NewLine + "Ja = Alle heute geänderten Bestellungen überspringen." + Environment.NewLine + "Nein = Auch heute geänderten Bestellungen einspielen.", "Heute geänderte Bestellung gefunden / Erneute Einspielung?", MessageBoxButton.YesNoCancel)
 									Case MessageBoxResult.Yes
-										answer1 = True
+										userChoiceIsDuplicateLieferschein = True
 										LogManager.logComed("Heute geänderte Bestellungen werden übersprungen.", True)
 										Continue For
 									Case MessageBoxResult.No
-										answer1 = False
+										userChoiceIsDuplicateLieferschein = False
 										LogManager.logComed("Heute geänderte Bestellungen werden nicht übersprungen.", True)
 									Case MessageBoxResult.Cancel
 										Throw New Exception("Benutzer hat Aufrueck einspielen abgebrochen.")
 								End Select
 							End If
-						ElseIf answer1 = True Then
+						ElseIf userChoiceIsDuplicateLieferschein = True Then
 							LogManager.logComed(order.translatedDocumentName + " wurde heute bereits geändert, Benutzer hat 'Überspringen' für alle heutige geänderten Bestellungen gewählt, Bestellung wurde nicht zugebucht.", True, True)
 							Continue For
-						ElseIf answer1 = False Then
+						ElseIf userChoiceIsDuplicateLieferschein = False Then
 							LogManager.logComed(order.translatedDocumentName + " wurde heute bereits geändert, Benutzer hat 'Trotzdem Zubuchen' für alle heutige geänderten Bestellungen gewählt.", True, True)
 						End If
 					End If
@@ -122,19 +122,19 @@ Partial Public Class NordaRelSync
 					' The carrier text is looked up in the shared delivery-service list. A missing
 					' entry is created and added to that list, so later orders with the same text
 					' reuse it. Any text containing "GLS" (any case) gets the description "GLS".
-					Dim tmpDictionary As RBControl.Dictionary = RBControl.SystemOptionsManager.DeliveryServiceList.Find(Function(d) (d.value = CStr(orderRow("spediteur_txt"))))
-					If IsNothing(tmpDictionary) Then
+					Dim deliveryService As RBControl.Dictionary = RBControl.SystemOptionsManager.DeliveryServiceList.Find(Function(d) (d.value = CStr(orderRow("spediteur_txt"))))
+					If IsNothing(deliveryService) Then
 						LogManager.logDebug("DeliveryService dictionary entry named '" & orderRow("spediteur_txt") & "' does not exist yet, creating a new dictionary entry.")
-						tmpDictionary = New RBControl.Dictionary With {.RootNameSpace = RBControl.Configs.WiwamedNGConfig.RootNameSpace, .dictionaryName = "DeliveryService"}
-						tmpDictionary.BeginNestedEdit(tmpDictionary, outBarCode:=True)
-						tmpDictionary.value = CStr(orderRow("spediteur_txt"))
-						tmpDictionary.description = If(orderRow("spediteur_txt").ToString.ToUpper.Contains("GLS"), "GLS", CStr(orderRow("spediteur_txt")))
-						RBControl.SystemOptionsManager.DeliveryServiceList.Add(tmpDictionary)
+						deliveryService = New RBControl.Dictionary With {.RootNameSpace = RBControl.Configs.WiwamedNGConfig.RootNameSpace, .dictionaryName = "DeliveryService"}
+						deliveryService.BeginNestedEdit(deliveryService, outBarCode:=True)
+						deliveryService.value = CStr(orderRow("spediteur_txt"))
+						deliveryService.description = If(orderRow("spediteur_txt").ToString.ToUpper.Contains("GLS"), "GLS", CStr(orderRow("spediteur_txt")))
+						RBControl.SystemOptionsManager.DeliveryServiceList.Add(deliveryService)
 					End If
 
 
-					LogManager.logComed("[" + CStr(rowCount) + "|" + CStr(maxResultAttempts) + "] Bearbeite " + order.translatedDocumentName + "(" + CStr(order.mandateList.Count) + If(order.mandateList.Count = 1, " Auftrag", " Aufträge") + " verknüpft) ..", True, True)
-					waitScreen.updateProgressMinor("Bearbeite " + order.translatedDocumentName + " (" + CStr(order.mandateList.Count) + If(order.mandateList.Count = 1, " Auftrag", " Aufträge") + " verknüpft) ..", rowCount, maxResultAttempts)
+					LogManager.logComed("[" + CStr(rowCount) + "|" + CStr(orderRowCount) + "] Bearbeite " + order.translatedDocumentName + "(" + CStr(order.mandateList.Count) + If(order.mandateList.Count = 1, " Auftrag", " Aufträge") + " verknüpft) ..", True, True)
+					waitScreen.updateProgressMinor("Bearbeite " + order.translatedDocumentName + " (" + CStr(order.mandateList.Count) + If(order.mandateList.Count = 1, " Auftrag", " Aufträge") + " verknüpft) ..", rowCount, orderRowCount)
 					' The order is tracked before any edit begins, so the Finally block can cancel
 					' its edit if a later step throws.
 					changedBusinessObjects.Add(order)
@@ -210,7 +210,7 @@ Partial Public Class NordaRelSync
 								' Summary text appended to the messages below so every skip or
 								' error shows the row's article, quantity, position and shipping
 								' unit.
-								Dim newAmount As String = "(Artikelbestell-Nr. " & comedRow("artikelnr") & ", menge_geliefert: " &
+								Dim positionString As String = "(Artikelbestell-Nr. " & comedRow("artikelnr") & ", menge_geliefert: " &
 								 comedRow("menge_geliefert") & ", Position " &
 								 CStr(orderPosition.position) & ", Positions-ID " &
 						   CStr(orderPosition.ordersPositionID) & If(IsNothing(orderPosition.articleProp), "", ", Verpackungseinheit: " + CStr(orderPosition.articleProp.articleMed.shippingUnit)) & ")"
@@ -219,7 +219,7 @@ Partial Public Class NordaRelSync
 
 								If orderPosition.cancellation = True Then
 									'Meldung erzeugen und Artikel überspringen
-									LogManager.logComed(order.translatedDocumentName + " -  (Zeile " + CStr(rowCount) + ")  - Bestellposition-ID " + CStr(orderPosition.ordersPositionID) + " wurde in der Wiwamed storniert und wird daher nicht zugebucht." + newAmount, True, , , True)
+									LogManager.logComed(order.translatedDocumentName + " -  (Zeile " + CStr(rowCount) + ")  - Bestellposition-ID " + CStr(orderPosition.ordersPositionID) + " wurde in der Wiwamed storniert und wird daher nicht zugebucht." + positionString, True, , , True)
 
 								ElseIf orderPosition.deliveryComplete = True Then
 									LogManager.logComed(order.translatedDocumentName + ": Position " +
@@ -270,7 +270,7 @@ Partial Public Class NordaRelSync
 									' Nothing here means the position has none or several linked
 									' mandate positions; it cannot be booked automatically.
 									If IsNothing(orderPosition.mandatePosition) Then
-										LogManager.logComed(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": hat " + CStr(orderPosition.mandatePositionList.Count) + " Auftragspositionen verknüpft und kann daher nicht automatisch zugebucht werden." + Environment.NewLine + newAmount, True, , , True)
+										LogManager.logComed(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": hat " + CStr(orderPosition.mandatePositionList.Count) + " Auftragspositionen verknüpft und kann daher nicht automatisch zugebucht werden." + Environment.NewLine + positionString, True, , , True)
 									ElseIf IsNothing(orderPosition.mandatePosition) = False AndAlso IsNothing(orderPosition.mandatePosition.mandate) = True Then
 										LogManager.logError(Nothing, order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + " -  mandatePosition.mandate is nothing.")
 										LogManager.logComed(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + " -  mandatePosition.mandate is nothing.", , , , True)
@@ -278,16 +278,16 @@ Partial Public Class NordaRelSync
 										If cmDeliveredAmount <= 0 Then
 											LogManager.logComed(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": Co-Med gelieferte Menge ist 0, überspringe die Position (Abgabeeinheit: " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).article(True).articleMed.shippingUnit) + ")", True, , , False)
 										ElseIf cmDeliveredAmount < 0 Then
-											Throw New Exception(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": Co-Med delivered amount cannot be " + CStr(cmDeliveredAmount) + " (Abgabeeinheit: " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).article(True).articleMed.shippingUnit) + ")" + Environment.NewLine & newAmount)
+											Throw New Exception(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": Co-Med delivered amount cannot be " + CStr(cmDeliveredAmount) + " (Abgabeeinheit: " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).article(True).articleMed.shippingUnit) + ")" + Environment.NewLine & positionString)
 										ElseIf deliveredAmount < DirectCast(orderPosition, BaseClassBusinessPosition).article(True).articleMed.shippingUnit Then
-											LogManager.logComed(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": Co-Med gelieferte Menge (Stückzahl) ist " + CStr(deliveredAmount) + " und somit kleiner als die Comed Abgabeeinheit: " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).article(True).articleMed.shippingUnit) + " - Position kann nicht zugebucht werden." + Environment.NewLine & newAmount, True, , , True)
+											LogManager.logComed(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": Co-Med gelieferte Menge (Stückzahl) ist " + CStr(deliveredAmount) + " und somit kleiner als die Comed Abgabeeinheit: " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).article(True).articleMed.shippingUnit) + " - Position kann nicht zugebucht werden." + Environment.NewLine & positionString, True, , , True)
 										ElseIf cmDeliveredAmount > DirectCast(orderPosition, BaseClassBusinessPosition).amount Then
-											LogManager.logComed(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": Menge in Bestellung ist " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).amount) + ", die gelieferte Menge von Co-Med ist jedoch " + CStr(cmDeliveredAmount) + "(Abgabeeinheit:  " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).article(True).articleMed.shippingUnit) + ") - Position kann nicht zugebucht werden." + Environment.NewLine & newAmount, True, , , True)
+											LogManager.logComed(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": Menge in Bestellung ist " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).amount) + ", die gelieferte Menge von Co-Med ist jedoch " + CStr(cmDeliveredAmount) + "(Abgabeeinheit:  " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).article(True).articleMed.shippingUnit) + ") - Position kann nicht zugebucht werden." + Environment.NewLine & positionString, True, , , True)
 										ElseIf orderedAmount <> orderPosition.quantity Then
-											LogManager.logComed(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": Co-Med Auftragsmenge wurde als " & comedRow("auftragsmenge") & " angegeben, laut Bestellposition ist die Menge jedoch " & CStr(DirectCast(orderPosition, BaseClassBusinessPosition).amount) & "(Stückzahl " & CStr(orderPosition.quantity) & ") - Position kann nicht zugebucht werden. " & Environment.NewLine & newAmount, True, , , True)
+											LogManager.logComed(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": Co-Med Auftragsmenge wurde als " & comedRow("auftragsmenge") & " angegeben, laut Bestellposition ist die Menge jedoch " & CStr(DirectCast(orderPosition, BaseClassBusinessPosition).amount) & "(Stückzahl " & CStr(orderPosition.quantity) & ") - Position kann nicht zugebucht werden. " & Environment.NewLine & positionString, True, , , True)
 										ElseIf (CDec(cmDeliveredAmount) + CDec(orderPosition.deliveredAmount)) > DirectCast(orderPosition, BaseClassBusinessPosition).amount Then
 											LogManager.logDebug(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": aufrueck.deliveredamount (" + CStr(cmDeliveredAmount) + ") + position.deliveredAmount (" + CStr(orderPosition.deliveredAmount) + " would be > position.amount (" + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).amount) + ") (Abgabeeinheit: " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).article(True).articleMed.shippingUnit) + ", menge_bestellt: " & comedRow("menge_bestellt") & ")")
-											LogManager.logComed(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": Die gelieferte Menge " + CStr(cmDeliveredAmount) + " in aufrueck.xml + die bereits gelieferte Menge " + CStr(Math.Round(CDec(orderPosition.deliveredAmount), 1)) + " der Position übersteigt die bestellte Menge " + CStr(Math.Round(CDec(DirectCast(orderPosition, BaseClassBusinessPosition).amount), 1)) + " (Co-Med Abgabeeinheit " + CStr(Math.Round(CDec(DirectCast(orderPosition, BaseClassBusinessPosition).article(True).articleMed.shippingUnit), 1)) + "), Zubuchen der Position wurde übersprungen. " & newAmount, True, , , True)
+											LogManager.logComed(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": Die gelieferte Menge " + CStr(cmDeliveredAmount) + " in aufrueck.xml + die bereits gelieferte Menge " + CStr(Math.Round(CDec(orderPosition.deliveredAmount), 1)) + " der Position übersteigt die bestellte Menge " + CStr(Math.Round(CDec(DirectCast(orderPosition, BaseClassBusinessPosition).amount), 1)) + " (Co-Med Abgabeeinheit " + CStr(Math.Round(CDec(DirectCast(orderPosition, BaseClassBusinessPosition).article(True).articleMed.shippingUnit), 1)) + "), Zubuchen der Position wurde übersprungen. " & positionString, True, , , True)
 										Else
 											If orderedAmount <> deliveredAmount Then
 												LogManager.logComed(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": Teillieferung Nr." & comedRow("teillieferung") & " Menge " & comedRow("menge_geliefert") & " von " & comedRow("auftragsmenge") & " wurde geliefert.", True)
@@ -314,7 +314,7 @@ Partial Public Class NordaRelSync
 												End If
 											End If
 											If IsNothing(orderPosition.mandatePosition) Then
-												LogManager.logComed(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": hat keine Auftragsposition (oder mehrer als eine Position) verknüpft." + Environment.NewLine + newAmount, , , , True)
+												LogManager.logComed(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": hat keine Auftragsposition (oder mehrer als eine Position) verknüpft." + Environment.NewLine + positionString, , , , True)
 											End If
 											' A position, its mandate and mandate position may
 											' already be in edit mode from an earlier row of the
@@ -375,7 +375,7 @@ Partial Public Class NordaRelSync
 												If Not IsNothing(orderPosition.mandatePosition) Then
 													orderPosition.mandatePosition.BeginNestedEdit(order, outBarCode:=True)
 													orderPosition.mandatePosition.bookedAmount += CDec(cmDeliveredAmount)
-													orderPosition.mandatePosition.dropShipmentOutgoingStockRotation = New StockRotation(True) With {.article = DirectCast(orderPosition, BaseClassBusinessPosition).article(True), .referencedObject = orderPosition.mandatePosition, .referencedID = orderPosition.mandatePosition.ID, .referencedTable = orderPosition.mandatePosition.tableName, .deliveryGUID = order.getDeliveryGUID, .packageNumber = CStr(orderRow("paketnummern")), .deliveryService = tmpDictionary, .rotationType = ObjectType.getStockRotationType(ObjectType.StockRotationTypes.DROPSHIPMENT_OUTGOING)}
+													orderPosition.mandatePosition.dropShipmentOutgoingStockRotation = New StockRotation(True) With {.article = DirectCast(orderPosition, BaseClassBusinessPosition).article(True), .referencedObject = orderPosition.mandatePosition, .referencedID = orderPosition.mandatePosition.ID, .referencedTable = orderPosition.mandatePosition.tableName, .deliveryGUID = order.getDeliveryGUID, .packageNumber = CStr(orderRow("paketnummern")), .deliveryService = deliveryService, .rotationType = ObjectType.getStockRotationType(ObjectType.StockRotationTypes.DROPSHIPMENT_OUTGOING)}
 													orderPosition.mandatePosition.dropShipmentOutgoingStockRotation.BeginNestedEdit(order, outBarCode:=True)
 													orderPosition.mandatePosition.dropShipmentOutgoingStockRotation.amount = (-cmDeliveredAmount)
 													' Serial numbers come comma-separated; entries are
@@ -437,7 +437,7 @@ Partial Public Class NordaRelSync
 													' rotation with the negative delivered amount,
 													' carrying package numbers and carrier, and makes it
 													' the mandate position's drop-shipment rotation.
-													orderPosition.newArticleTrackingNumber.outgoingStockRotation = New StockRotation(True) With {.article = DirectCast(orderPosition, BaseClassBusinessPosition).article(True), .referencedObject = orderPosition.mandatePosition, .referencedID = orderPosition.mandatePosition.ID, .referencedTable = orderPosition.mandatePosition.tableName, .deliveryGUID = order.getDeliveryGUID, .packageNumber = CStr(orderRow("paketnummern")), .deliveryService = tmpDictionary, .rotationType = ObjectType.getStockRotationType(ObjectType.StockRotationTypes.DROPSHIPMENT_OUTGOING)}
+													orderPosition.newArticleTrackingNumber.outgoingStockRotation = New StockRotation(True) With {.article = DirectCast(orderPosition, BaseClassBusinessPosition).article(True), .referencedObject = orderPosition.mandatePosition, .referencedID = orderPosition.mandatePosition.ID, .referencedTable = orderPosition.mandatePosition.tableName, .deliveryGUID = order.getDeliveryGUID, .packageNumber = CStr(orderRow("paketnummern")), .deliveryService = deliveryService, .rotationType = ObjectType.getStockRotationType(ObjectType.StockRotationTypes.DROPSHIPMENT_OUTGOING)}
 													orderPosition.newArticleTrackingNumber.outgoingStockRotation.BeginNestedEdit(order, outBarCode:=True)
 													orderPosition.newArticleTrackingNumber.outgoingStockRotation.amount = (-cmDeliveredAmount)
 													orderPosition.mandatePosition.bookedAmount += CDec(cmDeliveredAmount)
@@ -459,7 +459,7 @@ Partial Public Class NordaRelSync
 												End If
 												orderPosition.newDeliveredAmount += CDec(cmDeliveredAmount)
 												If Not IsNothing(orderPosition.mandatePosition) Then
-													orderPosition.mandatePosition.dropShipmentOutgoingStockRotation = New StockRotation(True) With {.article = DirectCast(orderPosition, BaseClassBusinessPosition).article(True), .referencedObject = orderPosition.mandatePosition, .referencedID = orderPosition.mandatePosition.ID, .referencedTable = orderPosition.mandatePosition.tableName, .deliveryGUID = order.getDeliveryGUID, .packageNumber = CStr(orderRow("paketnummern")), .deliveryService = tmpDictionary, .rotationType = ObjectType.getStockRotationType(ObjectType.StockRotationTypes.DROPSHIPMENT_OUTGOING)}
+													orderPosition.mandatePosition.dropShipmentOutgoingStockRotation = New StockRotation(True) With {.article = DirectCast(orderPosition, BaseClassBusinessPosition).article(True), .referencedObject = orderPosition.mandatePosition, .referencedID = orderPosition.mandatePosition.ID, .referencedTable = orderPosition.mandatePosition.tableName, .deliveryGUID = order.getDeliveryGUID, .packageNumber = CStr(orderRow("paketnummern")), .deliveryService = deliveryService, .rotationType = ObjectType.getStockRotationType(ObjectType.StockRotationTypes.DROPSHIPMENT_OUTGOING)}
 													orderPosition.mandatePosition.dropShipmentOutgoingStockRotation.BeginNestedEdit(order, outBarCode:=True)
 													orderPosition.mandatePosition.dropShipmentOutgoingStockRotation.amount = -(cmDeliveredAmount)
 													' The deliverable amount is rebuilt from the
@@ -501,7 +501,7 @@ Partial Public Class NordaRelSync
 												If articleStockRotations.rotationType.typeToken = ObjectType.stockRotationTypeTokens(StockRotationTypes.DROPSHIPMENT_OUTGOING) OrElse articleStockRotations.rotationType.typeToken = ObjectType.stockRotationTypeTokens(StockRotationTypes.INCOMING_STOCK) Then
 													If articleStockRotations.editMode = False Then articleStockRotations.BeginNestedEdit(order, outBarCode:=True)
 													articleStockRotations.packageNumber = CStr(orderRow("paketnummern"))
-													articleStockRotations.deliveryService = tmpDictionary
+													articleStockRotations.deliveryService = deliveryService
 												End If
 											End If
 										End If
@@ -548,7 +548,7 @@ Partial Public Class NordaRelSync
 				Next
 
 
-				LogManager.logComed(CStr(maxResultAttempts) + " Co-med-Lieferungen mit " + CStr(ds.Tables("position").Rows.Count) + " Gesamt-Positionen aktualisiert, " + CStr(success) + " Bestellungen gespeichert", True, True, True)
+				LogManager.logComed(CStr(orderRowCount) + " Co-med-Lieferungen mit " + CStr(ds.Tables("position").Rows.Count) + " Gesamt-Positionen aktualisiert, " + CStr(success) + " Bestellungen gespeichert", True, True, True)
 				LogManager.logComed("AUFRUECK-Verarbeitung ENDE****", True)
 				' The file is archived only after all order rows were handled; after an exception
 				' it stays in place.

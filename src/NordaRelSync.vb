@@ -14,7 +14,7 @@ Partial Public Class NordaRelSync
         Dim countSaved As Integer = 0
         Dim batchSize As Integer = 200
         Dim dataObjectList As New List(Of BaseClassData)
-        Dim usingObjectsFinished As New List(Of BaseClassData)
+        Dim skippedArticles As New List(Of BaseClassData)
         Dim articleGroups As New List(Of ArticleGroup)
         Dim lastSavedRowID As Integer = 0
 
@@ -587,7 +587,7 @@ Partial Public Class NordaRelSync
                             LogManager.logComed(extArticle.internalArticle.translatedDocumentName & ": Kann nicht gespeichert werden, da der Artikel Fehler enthält. " & extArticle.internalArticle.Error & " Änderungen im Artikel werden rückgängig gemacht")
                             extArticle.internalArticle.CancelEdit(extArticle)
 
-                            usingObjectsFinished.Add(extArticle.internalArticle)
+                            skippedArticles.Add(extArticle.internalArticle)
                         End If
                     End If
 
@@ -648,14 +648,14 @@ Partial Public Class NordaRelSync
             ' in place for the next run.
             archiveFiles(1, transferFilenames(ComedFileType.CoMedArticle))
 
-            If usingObjectsFinished.Count > 0 Then
+            If skippedArticles.Count > 0 Then
                 Dim logText As String = Environment.NewLine
 
-                For Each articleArchiveFile As BaseClassData In usingObjectsFinished
-                    logText &= articleArchiveFile.translatedDocumentName & ": " & articleArchiveFile.Error & Environment.NewLine
+                For Each skippedArticle As BaseClassData In skippedArticles
+                    logText &= skippedArticle.translatedDocumentName & ": " & skippedArticle.Error & Environment.NewLine
 
                 Next
-                LogManager.logComed(usingObjectsFinished.Count & " Artikel wurden übersprungen, da sie Fehler enthalten:" & logText, True, True, True)
+                LogManager.logComed(skippedArticles.Count & " Artikel wurden übersprungen, da sie Fehler enthalten:" & logText, True, True, True)
             End If
 
             LogManager.logComed(BLANK)
