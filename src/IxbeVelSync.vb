@@ -1100,8 +1100,7 @@ Protected Overrides Function artikel_verarbeiten_thread() As Boolean
         archiveFiles(1, transferFilenames(ShopFileType.ArticleData))
 
         If skippedArticles.Count > 0 Then
-            Dim errorList = ""
-            errorList = Environment.NewLine
+            Dim errorList = Environment.NewLine
             For Each e In skippedArticles
                 errorList &= e.translatedDocumentName & ": " & e.Error & Environment.NewLine
             Next
