@@ -26,7 +26,6 @@ Partial Public Class NordaRelSync
     ''' </summary>
     Public Shared Function artikel_tausch_thread() As Boolean
         Dim replacedArticlesCounter As Integer = 0
-        Dim articlesChanged As New List(Of String)
         Dim relatedArticles As New List(Of Article)
         Dim currentRow As Integer = 0
 
@@ -66,8 +65,8 @@ Partial Public Class NordaRelSync
 
                 ' External article numbers carry the CO prefix, while internal orderArticleNo
                 ' values are compared and stored without it.
-                Dim newExternalArticles = DirectCast(ObjectCreationManager.getListByFilter("articleNo = 'CO" & escapeSqlValue(row("ArticleNoNew")) & "' AND vendorID = " & SystemOptionsManager.ComedVendorID.Value, GetType(ExternalArticle), WiwamedNGConfig.RootNameSpace), IEnumerable).Cast(Of ExternalArticle).ToList
-                Dim oldExternalArticles = DirectCast(ObjectCreationManager.getListByFilter("articleNo = 'CO" & escapeSqlValue(row("ArticleNoOld")) & "' AND vendorID = " & SystemOptionsManager.ComedVendorID.Value, GetType(ExternalArticle), WiwamedNGConfig.RootNameSpace), IEnumerable).Cast(Of ExternalArticle).ToList
+                Dim newExternalArticles = ObjectCreationManager.getListByFilter("articleNo = 'CO" & escapeSqlValue(row("ArticleNoNew")) & "' AND vendorID = " & SystemOptionsManager.ComedVendorID.Value, GetType(ExternalArticle), WiwamedNGConfig.RootNameSpace).Cast(Of ExternalArticle).ToList
+                Dim oldExternalArticles = ObjectCreationManager.getListByFilter("articleNo = 'CO" & escapeSqlValue(row("ArticleNoOld")) & "' AND vendorID = " & SystemOptionsManager.ComedVendorID.Value, GetType(ExternalArticle), WiwamedNGConfig.RootNameSpace).Cast(Of ExternalArticle).ToList
 
                 ' Only an exact single match is used. With no match the variable stays Nothing,
                 ' and more than one match throws below.
@@ -207,7 +206,7 @@ Partial Public Class NordaRelSync
 
 
                     '' log related articles (not replaced article),that have also the old order article no. without being linked with external article
-                    Dim relArticles As List(Of Article) = DirectCast(ObjectCreationManager.getListByFilter("orderArticleNo = '" & escapeSqlValue(row("ArticleNoOld")) & "' AND vendorID = " & SystemOptionsManager.ComedVendorID.Value & " AND stateID <> " & lockedState.ID, GetType(Article), RootNameSpace), IEnumerable).Cast(Of Article).ToList
+                    Dim relArticles As List(Of Article) = ObjectCreationManager.getListByFilter("orderArticleNo = '" & escapeSqlValue(row("ArticleNoOld")) & "' AND vendorID = " & SystemOptionsManager.ComedVendorID.Value & " AND stateID <> " & lockedState.ID, GetType(Article), RootNameSpace).Cast(Of Article).ToList
                     ' Collected across all rows for the summary in the outer Finally.
                     relatedArticles.AddRange(relArticles)
                     If relArticles.Count > 0 Then
@@ -224,7 +223,7 @@ Partial Public Class NordaRelSync
                     ' Matches on the old/new pair, so every pending row with the same pair is
                     ' marked at once. A duplicate row loaded earlier in this run then finds no old
                     ' external article and is only logged.
-                    Dim updateQuery As Object = "UPDATE med.ArticleReplacement SET Complete = 'true' WHERE Complete = 'false' AND ArticleNoOld = '" & escapeSqlValue(row("ArticleNoOld")) & "' AND ArticleNoNew = '" & escapeSqlValue(row("ArticleNoNew")) & "'"
+                    Dim updateQuery As String = "UPDATE med.ArticleReplacement SET Complete = 'true' WHERE Complete = 'false' AND ArticleNoOld = '" & escapeSqlValue(row("ArticleNoOld")) & "' AND ArticleNoNew = '" & escapeSqlValue(row("ArticleNoNew")) & "'"
                     ' A Nothing result is treated as a failed update, and the row counts as not
                     ' processed.
                     If IsNothing(DataBaseManager.ExecuteCommandAndReturnSingleTable(updateQuery, RootNameSpace)) Then Throw New Exception("Failed to update table [med].ArticleReplacement, query: " & Environment.NewLine & updateQuery)
@@ -264,8 +263,8 @@ Partial Public Class NordaRelSync
             If relatedArticles.Count > 0 Then
                 '' log artids of articles that were changed so easier to filter in Wiwamed
                 Try
-                    LogManager.logComed("Artikel-IDs mit veralteter Bestellnr. zum einfacheren Filtern in Wiwamed: " & String.Join("|", relatedArticles.Select(Function(x) x.ID.ToString).Cast(Of String).ToList), True, True, False, False)
-                    LogManager.logComed("Folgende Artikel haben veraltete Bestellnummern, die nicht im externen Stamm verknüpft sind. Diese werden nicht angepasst:" & Environment.NewLine & String.Join(Environment.NewLine & " - ", relatedArticles.Select(Function(x) x.translatedDocumentName & ": " & x.articleNo).Cast(Of String).ToList), True, True, False, True)
+                    LogManager.logComed("Artikel-IDs mit veralteter Bestellnr. zum einfacheren Filtern in Wiwamed: " & String.Join("|", relatedArticles.Select(Function(x) x.ID.ToString).ToList), True, True, False, False)
+                    LogManager.logComed("Folgende Artikel haben veraltete Bestellnummern, die nicht im externen Stamm verknüpft sind. Diese werden nicht angepasst:" & Environment.NewLine & String.Join(Environment.NewLine & " - ", relatedArticles.Select(Function(x) x.translatedDocumentName & ": " & x.articleNo).ToList), True, True, False, True)
                 Catch ex As Exception
 
                 End Try

@@ -380,7 +380,7 @@ Partial Public Class NordaRelSync
 													orderPosition.mandatePosition.dropShipmentOutgoingStockRotation.amount = (-cmDeliveredAmount)
 													' Serial numbers come comma-separated; entries are
 													' not trimmed.
-													Dim snparts As String() = comedRow("seriennummern").ToString.Split(CType(",", Char))
+													Dim snparts As String() = comedRow("seriennummern").ToString.Split(","c)
 													' With 3 units and "A,B", units 1 and 2 get A and B
 													' and unit 3 gets a dummy number. newDeliveredAmount
 													' only rises for tracking numbers that were actually
@@ -388,7 +388,7 @@ Partial Public Class NordaRelSync
 													For i As Integer = 0 To cmDeliveredAmount - 1
 														orderPosition.newArticleTrackingNumber.amount = 1
 														If snparts.Count > i AndAlso Not String.IsNullOrEmpty(snparts(i)) Then
-															LogManager.logDebug(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": Adding Serialnumber " + CStr(i) + " from aufrueck.xml: " + CStr(snparts(i)))
+															LogManager.logDebug(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": Adding Serialnumber " + CStr(i) + " from aufrueck.xml: " + snparts(i))
 															orderPosition.newArticleTrackingNumber.trackingNumber = snparts(i)
 														Else
 															LogManager.logDebug(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": Not enough serial numbers have been given given for article " + (DirectCast(orderPosition, BaseClassBusinessPosition)).articleNo + "(" + CStr(snparts.Count) + " of " + CStr(orderPosition.newDeliveredAmount) + "):  " + CStr(snparts.Count) + " of " + CStr(orderPosition.newArticleTrackingNumber.amount))
@@ -421,7 +421,7 @@ Partial Public Class NordaRelSync
 													LogManager.logDebug(order.translatedDocumentName + " Position " + CStr(DirectCast(orderPosition, BaseClassBusinessPosition).position) + ": No lot number have been given given for article " + (DirectCast(orderPosition, BaseClassBusinessPosition)).articleNo + ", adding dummy lotnumber.")
 													orderPosition.newArticleTrackingNumber.trackingNumber = "DummyLN_" + CStr(order.ordersID) + "_" + CStr(Date.Now.Ticks)
 												End If
-												Dim expDate As Date = #12:00:00 AM#
+												Dim expDate As Date = Nothing
 												' The expiry date is only set when the text parses;
 												' otherwise it is left as it was.
 												If Date.TryParse(CStr(comedRow("date_expiration")), expDate) = True Then

@@ -219,7 +219,7 @@ Partial Public Class NordaRelSync
                     End Try
 
 
-                    extArticle.externalArticleMed.cmIsNetArticle = If(String.IsNullOrEmpty("nettoartikel") OrElse vals("nettoartikel") <> "1", 0, 1)
+                    extArticle.externalArticleMed.cmIsNetArticle = If(String.IsNullOrEmpty(vals("nettoartikel")) OrElse vals("nettoartikel") <> "1", 0, 1)
 
                     zerpflueckeArtikeltext(extArticle, vals("artikeltext") & ", " & vals("preiseinheit") & " " & vals("masseinheit"))
 
@@ -324,8 +324,8 @@ Partial Public Class NordaRelSync
                     ' A VK1 of 0 falls back to the list price vk.
                     If vk1 = 0 Then vk1 = decimal.Parse(vals("vk"))
 
-                    Dim newRetailPrice = decimal.Parse(Fix((CDec(vk1) / extArticle.externalArticleMed.priceUnit * extArticle.externalArticleMed.shippingUnit * 100 + 0.9)) / 10000)
-                    Dim newRRP = decimal.Parse(Fix((CDec(vk) / extArticle.externalArticleMed.priceUnit * extArticle.externalArticleMed.shippingUnit * 100 + 0.9)) / 10000)
+                    Dim newRetailPrice = decimal.Parse(Fix((vk1 / extArticle.externalArticleMed.priceUnit * extArticle.externalArticleMed.shippingUnit * 100 + 0.9)) / 10000)
+                    Dim newRRP = decimal.Parse(Fix((vk / extArticle.externalArticleMed.priceUnit * extArticle.externalArticleMed.shippingUnit * 100 + 0.9)) / 10000)
 
                     ' Only when the file yields no retail price but a cost exists is the price
                     ' derived from the cost with markup 1.
@@ -527,9 +527,9 @@ Partial Public Class NordaRelSync
                                 ' Uses the internal article's units, which were copied from the
                                 ' external article just above. That copy must stay before this
                                 ' step so special and regular prices are scaled the same way.
-                                Dim newRetailPriceSpecial As Decimal = Fix((CDec(vkw) / .articleMed.priceUnit * .articleMed.shippingUnit * 100 + 0.9)) / 10000
+                                Dim newRetailPriceSpecial As Decimal = Fix((vkw / .articleMed.priceUnit * .articleMed.shippingUnit * 100 + 0.9)) / 10000
 
-                                LogManager.logComed(.translatedDocumentName & ": Verarbeite Sonderpreis " & CDec(newRetailPriceSpecial).ToString("C2") & " (Regulär VK1: " & .retailPrice1 & ") " & vk_start.ToString("dd.MM.yyyy") & " - " & If(vk_ende.HasValue, vk_ende.Value.ToString("dd.MM.yyyy"), ""))
+                                LogManager.logComed(.translatedDocumentName & ": Verarbeite Sonderpreis " & newRetailPriceSpecial.ToString("C2") & " (Regulär VK1: " & .retailPrice1 & ") " & vk_start.ToString("dd.MM.yyyy") & " - " & If(vk_ende.HasValue, vk_ende.Value.ToString("dd.MM.yyyy"), ""))
 
                                 If newRetailPriceSpecial > 0 Then
                                     ' Special prices are matched by their start date only. A match
