@@ -213,17 +213,17 @@ Public Class EdifactSync
 
             clearTargetSyncCollectedMessages(SYNC_TARGET)
 
-            Dim orderFilesToUpload As New List(Of String)
+            Dim orderFilesOnServer As New List(Of String)
             For Each serverFileName In allFiles
                 If serverFileName.ToLower.Contains("bestellung") Then
-                    orderFilesToUpload.Add(serverFileName)
+                    orderFilesOnServer.Add(serverFileName)
                 End If
             Next
 
             Dim bestellungWurdeUebertragen = False
 
 
-            If orderFilesToUpload.Count > 0 Then
+            If orderFilesOnServer.Count > 0 Then
                 If My.Computer.FileSystem.FileExists(bestellungTxtPath) Then
                     logEdifactSync($"Letzte {transferFilenames(ShopFileType.OrdersToSend)} wurde von {germanTargetName} noch nicht verarbeitet. Bitte versuchen Sie die Übertragung in 5 Min. zu wiederholen", True, True,, True)
                     Return Nothing
