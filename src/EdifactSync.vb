@@ -474,7 +474,6 @@ Public Class EdifactSync
     End Sub
 
     Private Sub KonvertBestellungKopf(iOrder As Orders)
-        Dim varAbteilung_No = iOrder.deliveryCustomer.customerMed
         Dim varLR_Kunden_Nr = CStr(iOrder.deliveryCustomer.extraFieldRow.Item(customer_extrafield_LRCustomerNo))
         Dim varKunde_Name = iOrder.deliveryCustomer.name1 & If(String.IsNullOrEmpty(iOrder.deliveryCustomer.name2), "", " " & iOrder.deliveryCustomer.name2)
         Dim varKunde_Name2 = ""

@@ -10,7 +10,6 @@ Public Class Customer
     Public Property street As String
     Public Property location As String
     Public Property postcode As String
-    Public Property customerMed As String
 
     ''' <summary>
     ''' The customer's extra fields are the columns of the table CustomerExtraField.
