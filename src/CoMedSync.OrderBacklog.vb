@@ -59,7 +59,7 @@ Partial Public Class CoMedSync
                             LogManager.logToTargetSync(SYNC_TARGET, "Datei enthält keine Daten: " & localFilePath, True, True)
                             ' An empty file is archived at once and never added to the dataset, so
                             ' it is archived even if the save later fails.
-                            archiveFiles(fileTypeId:=1, filename:=file)
+                            archiveFiles(modusInOut:=1, filePathOrName:=file)
                         Else
                             ' The file name becomes the table name so the archive step can find
                             ' the file again. The four names differ, so Tables.Add never sees a
@@ -258,7 +258,7 @@ Partial Public Class CoMedSync
                     ' Only files that supplied rows are archived here; empty ones were archived
                     ' while reading.
                     For Each table As DataTable In ds.Tables
-                        archiveFiles(fileTypeId:=1, filename:=table.TableName)
+                        archiveFiles(modusInOut:=1, filePathOrName:=table.TableName)
                     Next
 
                     runSuccessfully = True
